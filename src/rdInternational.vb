@@ -109,10 +109,10 @@ Public Class rdInternational
         End If
         ' Browser passed an invalide user language name.
         Try
-            SpecificCulture = globalization.CultureInfo.CreateSpecificCulture(sUserLanguage)
+            SpecificCulture = CultureInfo.CreateSpecificCulture(sUserLanguage)
         Catch
             Try
-                SpecificCulture = globalization.CultureInfo.CreateSpecificCulture(sUserLanguage.Substring(0, sUserLanguage.IndexOf("-")))
+                SpecificCulture = CultureInfo.CreateSpecificCulture(sUserLanguage.Substring(0, sUserLanguage.IndexOf("-")))
             Catch
                 SpecificCulture = rdInternational.GetServerCulture '' (default) 
             End Try

@@ -1,0 +1,3 @@
+Public Enum BrowserBornRenderType
+    Svg
+End Enum
