@@ -60,10 +60,11 @@ Imports WebSupergoo.ABCpdf9
     Private ctx As Object = HttpContext.Current
     ''' <summary>
     ''' GetCurrent(True) returns an identity only if the thread is impersonating, and Nothing
-    ''' otherwise. Workers therefore impersonate only when the request did.
+    ''' otherwise. Workers therefore impersonate only when the request did. A platform without
+    ''' Windows impersonation has no identity to capture.
     ''' </summary>
     Private ApplicationIdentity As System.Security.Principal.WindowsIdentity = _
-      System.Security.Principal.WindowsIdentity.GetCurrent(True)
+      If(Environment.OSVersion.Platform = PlatformID.Win32NT, System.Security.Principal.WindowsIdentity.GetCurrent(True), Nothing)
 #End Region
 
 #Region "Methods"
@@ -860,10 +861,10 @@ Imports WebSupergoo.ABCpdf9
                 Next
                 Dim iTotNumTblObClss As Integer = 0
                 Dim streamHTML As rdServerHtmlStreamer = rdHS
-                If streamHTML.IndexOf("<Table", 0) <> -1 Then
-                    iTotNumTblObClss = streamHTML.CountOf("<Table")
+                If streamHTML.IndexOf("<TABLE", 0) <> -1 Then
+                    iTotNumTblObClss = streamHTML.CountOf("<TABLE")
                 End If
-                ' Capped at the number of "<Table" occurrences, since the definition can declare
+                ' Capped at the number of "<TABLE" occurrences, since the definition can declare
                 ' tables that were not rendered.
                 If iTotNumTblObClss < iTotNumTables Then
                     iTotNumTables = iTotNumTblObClss
@@ -942,9 +943,9 @@ Imports WebSupergoo.ABCpdf9
             Dim xmlNodeSubDTable As XmlNodeList = xmlReportDefinition.SelectNodes("//SubDataTable")
             Dim sTempPdfStream As String = sHtml
             Dim iTotTempTables As Integer = 0
-            While sTempPdfStream.IndexOf("<Table") <> -1
+            While sTempPdfStream.IndexOf("<TABLE") <> -1
                 iTotTempTables = iTotTempTables + 1
-                sTempPdfStream = sTempPdfStream.Substring(sTempPdfStream.IndexOf("<Table") + 6)
+                sTempPdfStream = sTempPdfStream.Substring(sTempPdfStream.IndexOf("<TABLE") + 6)
             End While
             sTempPdfStream = Nothing
             If iTotTempTables < iTotNumTables Then

@@ -205,7 +205,7 @@ Namespace WebSupergoo.ABCpdf9
 
         Private Sub LayoutNode(ByVal node As HtmlNode, ByVal x As Double, ByVal width As Double, ByVal units As List(Of LayoutUnit), ByVal inline As InlineRun)
             If node.Name Is Nothing Then
-                Dim s As String = Regex.Replace(node.Text, "[ \t\r\n\f]+", " ")
+                Dim s As String = Regex.Replace(node.Text.Replace(ChrW(&HFEFF), ""), "[ \t\r\n\f]+", " ")
                 If s.StartsWith(" ") AndAlso (inline.Text.Length = 0 OrElse inline.Text(inline.Text.Length - 1) = " "c) Then s = s.Substring(1)
                 inline.Text.Append(s)
                 Return
