@@ -198,7 +198,7 @@ Imports WebSupergoo.ABCpdf9
                         ' rdCondPrintable.
                         Dim xcond1 As XmlNodeList = xDoc.SelectNodes("*//*[starts-with(local-name(), 'rdCondPrintable')]")
 
-                        If xcond1.Count <> -1 Then
+                        If xcond1.Count <> 0 Then
                             Dim eval As rdScriptEvaluator = New rdScriptEvaluator()
 
                             For Each xCond In xcond1
@@ -301,7 +301,7 @@ Imports WebSupergoo.ABCpdf9
 
                         Dim xcond1 As XmlNodeList = xDoc.SelectNodes("*//*[starts-with(local-name(), 'rdCondPrintable')]")
 
-                        If xcond1.Count <> -1 Then
+                        If xcond1.Count <> 0 Then
                             For Each xCond In xcond1
                                 sConditionFootSt(z) = xCond.Attributes("rdCondition").Value
                                 sCondFootString(z) = xCond.OuterXml
@@ -2401,14 +2401,16 @@ endOfStitchLoop:
                 For iCount As Integer = 1 To iPrintPgCount
                     xConcat.PageNumber = iCount
                     xConcat.HPos = 0.5
-                    ' A conditional header is rebuilt on every page. It starts from
-                    ' sHeadHtmlInitial and appends each conditional part whose condition is true
-                    ' once the page number and count are filled in.
+                    ' A conditional header is rebuilt on every page. Each page-dependent part whose
+                    ' condition is true once the page number and count are filled in has its paths
+                    ' rewritten and is appended to sHeadHtmlInitial, whose paths are rewritten already.
                     If bIsConditionalHeader = True Then
-                        sHeadHtml = sHeadHtmlInitial
+                        sHeadHtml = ""
                         Dim iCondStCount As Integer = 0
                         Dim sConditionStRep As String = Nothing
                         For iCondStCount = 0 To sConditionSt.Length - 1
+                            ' Parts not tied to the page were decided once and stay in sHeadHtmlInitial.
+                            If sConditionSt(iCondStCount).IndexOf("rdPrintablePage") = -1 Then Continue For
                             sConditionStRep = sConditionSt(iCondStCount)
                             If sConditionStRep.IndexOf("rdPrintablePageNr") <> -1 Then
                                 sConditionStRep = sConditionStRep.Replace("rdPrintablePageNr", CStr(iCount))
@@ -2441,6 +2443,7 @@ endOfStitchLoop:
                         If sHeadHtml.IndexOf("IMG src=""../http") <> -1 Then
                             sHeadHtml = sHeadHtml.Replace("IMG src=""../http", "IMG src =""http")
                         End If
+                        sHeadHtml = sHeadHtmlInitial & sHeadHtml
                         sHeadHtml = sHeadHtml.Replace("rdPrintablePageCount", CStr(iPrintPgCount))
                     End If
 
@@ -2531,9 +2534,10 @@ endOfStitchLoop:
                     xConcat.PageNumber = iCount
                     xConcat.HPos = 0.5
                     ' Conditional footer parts are all removed from the static footer when the
-                    ' stream is parsed, so each page adds back only those whose condition holds.
+                    ' stream is parsed, so each page adds back only those whose condition holds,
+                    ' with their paths rewritten, to sFootHtmlInitial.
                     If bIsConditionalFooter = True Then
-                        sFootHtml = sFootHtmlInitial
+                        sFootHtml = ""
                         Dim iCondStCount As Integer = 0
                         Dim sConditionStRep As String = Nothing
                         For iCondStCount = 0 To sConditionFootSt.Length - 1
@@ -2550,7 +2554,6 @@ endOfStitchLoop:
                                 sFootHtml &= sCondFootString(iCondStCount)
                             End If
                         Next
-                        sFootHtml = sFootHtml.Replace("rdPrintablePageCount", CStr(iPrintPgCount))
                         If sFootHtml.IndexOf("_StyleSheets/") <> -1 Then
                             sFootHtml = sFootHtml.Replace("_StyleSheets/", "../../_StyleSheets/")
                         End If
@@ -2566,6 +2569,8 @@ endOfStitchLoop:
                         If sFootHtml.IndexOf("IMG src=""../http") <> -1 Then
                             sFootHtml = sFootHtml.Replace("IMG src=""../http", "IMG src =""http")
                         End If
+                        sFootHtml = sFootHtmlInitial & sFootHtml
+                        sFootHtml = sFootHtml.Replace("rdPrintablePageCount", CStr(iPrintPgCount))
                     End If
 
                     If bIsConditionalFooter = True Then
