@@ -1049,7 +1049,10 @@ Imports WebSupergoo.ABCpdf9
         Dim rdBBEr As rdBrowserBornElementRenderer = New rdBrowserBornElementRenderer(oDebug, xState)
         ' Width in pixels is width in inches times 87. Example: 612 points is 8.5 inches, 739.5,
         ' rounded by CInt to 740.
-        rdBBEr.RenderBrowserBornElements(sPdfFilename, rdHS, CInt((nExportPageWidth / 72) * 87), True)
+        ' The renderer works on the stream; the string form has none.
+        If bIsStream = True Then
+            rdBBEr.RenderBrowserBornElements(sPdfFilename, rdHS, CInt((nExportPageWidth / 72) * 87), True)
+        End If
 
         If bIsStream = True Then
             If rdHS.IndexOf("_SupportFiles", 0) <> -1 Then
@@ -1091,8 +1094,8 @@ Imports WebSupergoo.ABCpdf9
             If sHtml.IndexOf("_StyleSheets/") <> -1 Then
                 sHtml = sHtml.Replace("_StyleSheets/", "../../_StyleSheets/")
             End If
-            If rdHS.IndexOf("""_Themes/", 0) <> -1 Then
-                rdHS.Replace("""_Themes/", """../../_Themes/")
+            If sHtml.IndexOf("""_Themes/") <> -1 Then
+                sHtml = sHtml.Replace("""_Themes/", """../../_Themes/")
             End If
             If sHtml.IndexOf("IMG src=""") <> -1 Then
                 sHtml = sHtml.Replace("IMG src=""", "IMG src=""../")

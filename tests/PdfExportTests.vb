@@ -21,4 +21,22 @@ Public Class PdfExportTests
         Next
         Assert.Equal(Enumerable.Range(1, 120), rows)
     End Sub
+
+    <Fact>
+    Public Sub StringFormExportsWithDefinitionDrivenHeaderAndFooter()
+        NewRequest()
+        Dim sDir As String = NewFolder()
+        Dim sPdf As String = Path.Combine(sDir, "report.pdf")
+        Dim sHtml As String = Report(DataTable("dt", 80), "<DIV>Title</DIV>", "Footer text") _
+            .Replace("-end""></SPAN>", "-end"" />")
+        Dim pdf As New rdPdf8()
+        pdf.BuildPdf(sHtml, sPdf, Definition(), "")
+        Dim pages() As String = PdfPages(sPdf)
+        Assert.True(pages.Length >= 2)
+        Assert.All(pages, Sub(p)
+                              Assert.Contains("Title", p)
+                              Assert.Contains("Footer text", p)
+                          End Sub)
+        Assert.Contains("dt row 80", pages.Last())
+    End Sub
 End Class
