@@ -39,4 +39,42 @@ Public Class PdfExportTests
                           End Sub)
         Assert.Contains("dt row 80", pages.Last())
     End Sub
+
+    <Theory>
+    <InlineData("8", "6", "648 x 540")>
+    <InlineData("LANDSCAPE", "LANDSCAPE", "756 x 576")>
+    <InlineData("PORTRAIT", "LETTER", "540 x 792")>
+    Public Sub PageSizeIsContentSizePlusMargins(ByVal sWidth As String, ByVal sHeight As String, ByVal sSize As String)
+        NewRequest()
+        Dim sInfo As String = RunTool("pdfinfo", """" & ExportStream(Report(DataTable("dt", 5)), Definition(), "", sWidth, sHeight) & """")
+        Assert.Matches("Page size:\s+" & sSize & " pts", sInfo)
+    End Sub
+
+    <Theory>
+    <InlineData("<MoreInfoRow />", "")>
+    <InlineData("<SubDataTable />", "")>
+    <InlineData("<IncludeFrame />", "")>
+    <InlineData("<DataTableColumn ID=""x"" Header="""" />", "")>
+    <InlineData("", "false")>
+    Public Sub DefinitionRulesTurnRepeatedTableHeadersOff(ByVal sColumnChild As String, ByVal sRepeatConstant As String)
+        NewRequest().Application("rdConstant-rdPdfRepeatTableHeaders") = sRepeatConstant
+        Dim xmlDef As Xml.XmlDocument = Definition("<DataTable ID=""dt""><DataTableColumn ID=""n"" Header=""Name"" />" & sColumnChild & "</DataTable>")
+        Dim pages() As String = PdfPages(ExportStream(Report(DataTable("dt", 120)), xmlDef))
+        Assert.True(pages.Length >= 3)
+        Assert.Equal(1, Count(String.Join("", pages), "dt Name"))
+    End Sub
+
+    <Fact>
+    Public Sub TableOnlyExportKeepsThatTableWithItsHeaderRepeated()
+        NewRequest()
+        Dim xmlDef As Xml.XmlDocument = Definition("<DataTable ID=""dtA""><DataTableColumn ID=""a"" Header=""A"" /></DataTable>" & _
+                                                   "<DataTable ID=""dtB""><DataTableColumn ID=""b"" Header=""B"" /></DataTable>")
+        Dim pages() As String = PdfPages(ExportStream(Report("<DIV>Intro text</DIV>" & DataTable("dtA", 10) & DataTable("dtB", 120)), xmlDef, "dtB"))
+        Dim sAll As String = String.Join("", pages)
+        Assert.DoesNotContain("Intro text", sAll)
+        Assert.DoesNotContain("dtA", sAll)
+        Assert.Contains("dtB row 120", sAll)
+        Assert.True(pages.Length >= 3)
+        Assert.All(pages, Sub(p) Assert.Equal(1, Count(p, "dtB Name")))
+    End Sub
 End Class

@@ -37,7 +37,7 @@ Friend Module Web
                     Optional ByVal sFooter As String = "Page rdPrintablePageNr of rdPrintablePageCount") As String
         Return "<HTML><HEAD><TITLE>Sales</TITLE><SCRIPT TYPE=""text/javascript"">var rdReport = 1;</SCRIPT></HEAD><BODY>" & _
             "<SPAN id=""rdPageHeader"">" & sHeader & "</SPAN><SPAN id=""rdPageHeader-end""></SPAN>" & vbLf & _
-            "<div id=""rdMainBody"">" & sBody & "</div><div id=""rdMainBodyEnd""></div>" & vbLf & _
+            "<div id=""rdMainBody"" class=""rdMainBody"">" & sBody & "</div><div id=""rdMainBodyEnd""></div>" & vbLf & _
             "<SPAN id=""rdPageFooter"">" & sFooter & "</SPAN><SPAN id=""rdPageFooter-end""></SPAN></BODY></HTML>"
     End Function
 
