@@ -1789,8 +1789,8 @@ endOfRepLoop:
                             iChunkStart = iChunkStart + 51
                         End If
                         If sChunk.StartsWith("<P STYLE=""page-break-after:always""") Then
-                            sChunk = sChunk.Substring(sChunk.IndexOf("</P>") + 4)
                             iChunkStart = iChunkStart + (sChunk.IndexOf("</P>") + 4)
+                            sChunk = sChunk.Substring(sChunk.IndexOf("</P>") + 4)
                         End If
                         If sChunk.LastIndexOf("<rdRowEnd /><TR STYLE=""page-break-before:always"" />") <> -1 Then
                             iCutPos = sChunk.LastIndexOf("<rdRowEnd /><TR STYLE=""page-break-before:always"" />")

@@ -77,4 +77,27 @@ Public Class PdfExportTests
         Assert.True(pages.Length >= 3)
         Assert.All(pages, Sub(p) Assert.Equal(1, Count(p, "dtB Name")))
     End Sub
+
+    <Fact>
+    Public Sub LargeReportIsCutIntoChunksAndStitchedWithEveryRowOnce()
+        NewRequest()
+        Dim sRowAttrs As String = " title=""" & New String("x"c, 2000) & """"
+        Dim iRows As Integer = 5300
+        Dim sHtml As String = Report(DataTable("dt", iRows, sRowAttrs))
+        ' Rows near the first cut are followed by a page-break paragraph, so a chunk starts with one.
+        Dim iRowLength As Integer = sHtml.Length \ iRows
+        For i As Integer = 5000000 \ iRowLength - 4 To 5000000 \ iRowLength + 4
+            sHtml = sHtml.Replace(">" & i * 10 & "</TD></TR><rdRowEnd />", ">" & i * 10 & "</TD></TR><rdRowEnd /><P STYLE=""page-break-after:always""></P>")
+        Next
+        Assert.True(sHtml.Length > 10000000)
+        Dim pages() As String = PdfPages(ExportStream(sHtml, Definition()))
+        Dim rows As New List(Of Integer)
+        For i As Integer = 0 To pages.Length - 1
+            Assert.Contains("Page " & (i + 1) & " of " & pages.Length, pages(i))
+            For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(pages(i), "dt row (\d+)")
+                rows.Add(CInt(m.Groups(1).Value))
+            Next
+        Next
+        Assert.Equal(Enumerable.Range(1, iRows), rows)
+    End Sub
 End Class
