@@ -100,7 +100,7 @@ Namespace WebSupergoo.ABCpdf9
         Private Function Place(ByVal layout As HtmlLayout) As Integer
             Dim obj As PdfObject = AddContent()
             obj.Chain = layout
-            layout.PlaceNext(obj, Rect, HPos)
+            layout.PlaceNext(obj, Rect, HPos, HtmlOptions.AddLinks)
             Return Objects.Count - 1
         End Function
 
@@ -133,6 +133,7 @@ Namespace WebSupergoo.ABCpdf9
                 If src.PageId < 0 Then Continue For
                 Dim obj As New PdfObject With {.PageId = pageIds(src.PageId), .Info = New Dictionary(Of String, String)(src.Info)}
                 obj.Stream.Append(src.Stream.ToString())
+                obj.Links.AddRange(src.Links)
                 Objects.Add(obj)
             Next
         End Sub
@@ -177,13 +178,26 @@ Namespace WebSupergoo.ABCpdf9
 
         Public Sub Save(ByVal sPath As String)
             PdfFile.Write(sPath, mPages.ConvertAll(Function(id) Objects(id).MediaBox), _
-                          mPages.ConvertAll(Function(id) PageContent(id)))
+                          mPages.ConvertAll(Function(id) PageContent(id)), mPages.ConvertAll(Function(id) PageLinks(id)))
         End Sub
 
         Private Function PageContent(ByVal pageId As Integer) As String
             Dim sb As New Text.StringBuilder()
             For Each obj As PdfObject In Objects
                 If obj.PageId = pageId Then sb.Append(obj.Stream.ToString())
+            Next
+            Return sb.ToString()
+        End Function
+
+        ''' <summary>The page's link annotations.</summary>
+        Private Function PageLinks(ByVal pageId As Integer) As String
+            Dim sb As New Text.StringBuilder()
+            For Each obj As PdfObject In Objects
+                If obj.PageId <> pageId Then Continue For
+                For Each link As PlacedTag In obj.Links
+                    sb.Append("<< /Type /Annot /Subtype /Link /Rect [" & link.Rect.String.Replace(",", ".") & "] /Border [0 0 0] " & _
+                              "/A << /S /URI /URI (" & link.Id.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)") & ") >> >> ")
+                Next
             Next
             Return sb.ToString()
         End Function

@@ -48,6 +48,8 @@ Namespace WebSupergoo.ABCpdf9
         Private Shared ReadOnly SkipNames As New HashSet(Of String)(Split("head script style title"))
         Private Shared ReadOnly HeadNames As New HashSet(Of String)(Split("head title script style meta link base noscript"))
         Private Const TagPattern As String = "abcpdf-tag-visible\s*:\s*true"
+        ''' <summary>Marks a link's address among the tag ids of a line.</summary>
+        Private Const LinkMark As Char = ChrW(1)
 
         Private ReadOnly mUnits As New List(Of LayoutUnit)
         Private mNext As Integer
@@ -90,7 +92,7 @@ Namespace WebSupergoo.ABCpdf9
         ''' Places units from the top of rect down while they fit; a page break ends the part. The
         ''' first unit is placed even when it is taller than rect, so every call makes progress.
         ''' </summary>
-        Public Sub PlaceNext(ByVal obj As PdfObject, ByVal rect As XRect, ByVal hPos As Double)
+        Public Sub PlaceNext(ByVal obj As PdfObject, ByVal rect As XRect, ByVal hPos As Double, ByVal bLinks As Boolean)
             Dim used As Double = 0
             Dim placed As Integer = 0
             While mNext < mUnits.Count
@@ -109,7 +111,11 @@ Namespace WebSupergoo.ABCpdf9
                 For Each tg In u.Tags
                     Dim r As New XRect With {.Left = rect.Left + tg.Item2, .Right = rect.Left + tg.Item2 + tg.Item4, _
                                              .Top = top - tg.Item3, .Bottom = top - tg.Item3 - tg.Item5}
-                    obj.Tags.Add(New PlacedTag With {.Id = tg.Item1, .Rect = r})
+                    If tg.Item1.StartsWith(LinkMark) Then
+                        If bLinks Then obj.Links.Add(New PlacedTag With {.Id = tg.Item1.Substring(1), .Rect = r})
+                    Else
+                        obj.Tags.Add(New PlacedTag With {.Id = tg.Item1, .Rect = r})
+                    End If
                 Next
                 used += u.Height
                 placed += 1
@@ -219,6 +225,9 @@ Namespace WebSupergoo.ABCpdf9
             If node.StyleHas(TagPattern) AndAlso node.Name <> "td" AndAlso node.Name <> "th" Then
                 If bBlock Then Flush(inline, x, width, units)
                 inline.Marks.Add(New KeyValuePair(Of Integer, String)(inline.Text.Length, node.Attr("id")))
+            End If
+            If node.Name = "a" AndAlso node.Attr("href").Length > 0 Then
+                inline.Marks.Add(New KeyValuePair(Of Integer, String)(inline.Text.Length, LinkMark & node.Attr("href")))
             End If
             If node.Name = "br" Then
                 Flush(inline, x, width, units, True)

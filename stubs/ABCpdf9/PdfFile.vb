@@ -10,7 +10,7 @@ Namespace WebSupergoo.ABCpdf9
 
         Private ReadOnly Latin1 As Encoding = Encoding.GetEncoding(28591)
 
-        Sub Write(ByVal sPath As String, ByVal mediaBoxes As List(Of String), ByVal contents As List(Of String))
+        Sub Write(ByVal sPath As String, ByVal mediaBoxes As List(Of String), ByVal contents As List(Of String), ByVal annots As List(Of String))
             Dim objs As New List(Of String)
             Dim kids As New StringBuilder()
             For i As Integer = 0 To mediaBoxes.Count - 1
@@ -21,7 +21,7 @@ Namespace WebSupergoo.ABCpdf9
             objs.Add("<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>")
             For i As Integer = 0 To mediaBoxes.Count - 1
                 objs.Add("<< /Type /Page /Parent 2 0 R /MediaBox [" & mediaBoxes(i).Replace(",", ".") & "] " & _
-                         "/Resources << /Font << /F1 3 0 R >> >> /Contents " & 5 + 2 * i & " 0 R >>")
+                         "/Resources << /Font << /F1 3 0 R >> >> /Contents " & 5 + 2 * i & " 0 R /Annots [" & annots(i) & "] >>")
                 objs.Add("<< /Length " & contents(i).Length & " >>" & vbLf & "stream" & vbLf & contents(i) & vbLf & "endstream")
             Next
             Dim pdf As New StringBuilder("%PDF-1.4" & vbLf)

@@ -123,6 +123,8 @@ Namespace WebSupergoo.ABCpdf9
         Public Stream As New Text.StringBuilder()
         Public Info As New Dictionary(Of String, String)
         Public Tags As New List(Of PlacedTag)
+        ''' <summary>Link areas and their addresses, placed when HtmlOptions.AddLinks is set.</summary>
+        Public Links As New List(Of PlacedTag)
         Public Chain As HtmlLayout
     End Class
 
