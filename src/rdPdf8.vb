@@ -1461,7 +1461,7 @@ Imports WebSupergoo.ABCpdf9
                                 iTableEndPages(iCurrentArrrayLength) = xConcat.PageCount
                                 iCurrentArrrayLength = iCurrentArrrayLength + 1
                                 ReDim Preserve sTagIds(iCurrTablIndex)(sTagIds(iCurrTablIndex).Length - 2)
-                                ReDim Preserve xTagRects(iCurrTablIndex)(sTagIds(iCurrTablIndex).Length - 2)
+                                ReDim Preserve xTagRects(iCurrTablIndex)(xTagRects(iCurrTablIndex).Length - 2)
                             Else
                                 iLastTab = 0
                                 iLastTab = Array.IndexOf(Of String)(sTagIds(iCurrTablIndex), "rdDataTablePdfEnd")
@@ -2111,7 +2111,7 @@ endOfRepLoop:
                                 iTableEndPages(iCurrentArrrayLength) = xConcat.PageCount
                                 iCurrentArrrayLength = iCurrentArrrayLength + 1
                                 ReDim Preserve sTagIds(iCurrTablIndex)(sTagIds(iCurrTablIndex).Length - 2)
-                                ReDim Preserve xTagRects(iCurrTablIndex)(sTagIds(iCurrTablIndex).Length - 2)
+                                ReDim Preserve xTagRects(iCurrTablIndex)(xTagRects(iCurrTablIndex).Length - 2)
                             Else
                                 iLastTab = 0
                                 iLastTab = Array.IndexOf(Of String)(sTagIds(iCurrTablIndex), "rdDataTablePdfEnd")
@@ -2226,7 +2226,7 @@ endOfRepLoop:
                                             iTableEndPages(iCurrentArrrayLength) = xConcat.PageCount
                                             iCurrentArrrayLength = iCurrentArrrayLength + 1
                                             ReDim Preserve sTagIds(iCurrTablIndex)(sTagIds(iCurrTablIndex).Length - 2)
-                                            ReDim Preserve xTagRects(iCurrTablIndex)(sTagIds(iCurrTablIndex).Length - 2)
+                                            ReDim Preserve xTagRects(iCurrTablIndex)(xTagRects(iCurrTablIndex).Length - 2)
                                             iCurrTablIndex = iCurrTablIndex + 1
                                         Else
                                             iLastTab = 0

@@ -100,4 +100,18 @@ Public Class PdfExportTests
         Next
         Assert.Equal(Enumerable.Range(1, iRows), rows)
     End Sub
+
+    <Fact>
+    Public Sub TablesThatEndOnThePageWhereTheyStartKeepTheirHeaderRectangles()
+        NewRequest()
+        Dim sIntro As String = String.Concat(Enumerable.Range(1, 56).Select(Function(i) "<DIV>Intro " & i & "</DIV>"))
+        Dim sTables As String = DataTable("dtA", 2) & DataTable("dtB", 2)
+        sTables = sTables.Replace("<TH abcpdf-tag="""" id=""dtAAmount-TH"">Amount</TH>", "").Replace("<TH abcpdf-tag="""" id=""dtBAmount-TH"">Amount</TH>", "")
+        Dim xmlDef As Xml.XmlDocument = Definition("<DataTable ID=""dtA""><DataTableColumn ID=""a"" Header=""A"" /></DataTable>" & _
+                                                   "<DataTable ID=""dtB""><DataTableColumn ID=""b"" Header=""B"" /></DataTable>")
+        Dim pages() As String = PdfPages(ExportStream(Report(sIntro & sTables), xmlDef))
+        Assert.Equal(2, pages.Length)
+        Assert.Contains("dtA row 2", pages(1))
+        Assert.Contains("dtB row 2", pages(1))
+    End Sub
 End Class
