@@ -202,7 +202,7 @@ Public Class rdBrowserBornElementRenderer
         Dim idRegEx As New Regex("(?<=\""highcharts-)([0-9]+)(?=[\""])")
         'get clipPath e.g. highcharts-2 and then replace all instances
         'in the entire svg object
-        Dim skipChartsRegEx As New Regex("(?<=<image[^<]*)href\=")
+        Dim skipChartsRegEx As New Regex("(?<=<image[^<]*)(?<!xlink:)href\=")
 
         Dim id As String
         For Each svgMatch As Match In idRegEx.Matches(svgObject)

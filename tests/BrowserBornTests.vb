@@ -1,0 +1,78 @@
+Imports System.IO
+Imports System.Web
+Imports System.Web.Hosting
+Imports System.Web.SessionState
+Imports Xunit
+
+''' <summary>
+''' Runs inside an ASP.NET application domain that Mono's ApplicationHost makes over a test folder
+''' whose bin/ is this test's output (with the PhantomJS stand-in), so the application's physical
+''' folder is known.
+''' </summary>
+Public Class HostedExport
+    Inherits MarshalByRefObject
+
+    ''' <summary>Exports the HTML and returns the PDF's path and what the debug trace received.</summary>
+    Public Function Export(ByVal sHtml As String, ByVal constants() As String) As String()
+        Dim bGlobalLock As Boolean = Trace.UseGlobalLock
+        Dim ctx As New HttpContext(New SimpleWorkerRequest("report.aspx", "", New StringWriter()))
+        SessionStateUtility.AddHttpSessionStateToContext(ctx, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), _
+            New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseUri, SessionStateMode.InProc, False))
+        HttpContext.Current = ctx
+        ctx.Application.Clear()
+        For i As Integer = 0 To constants.Length - 1 Step 2
+            ctx.Application("rdConstant-" & constants(i)) = constants(i + 1)
+        Next
+        Dim listener As New StringWriter()
+        Trace.Listeners.Add(New TextWriterTraceListener(listener, "hosted"))
+        Try
+            Dim sPdf As String = ExportStream(sHtml, Definition())
+            Trace.Flush()
+            Return {sPdf, listener.ToString()}
+        Finally
+            Trace.Listeners.Remove("hosted")
+        End Try
+    End Function
+End Class
+
+Public Class BrowserBornTests
+    Private Shared ReadOnly mHost As HostedExport = NewHost()
+
+    Private Shared Function NewHost() As HostedExport
+        Dim sApp As String = NewFolder()
+        RunTool("ln", "-s """ & AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & """ """ & Path.Combine(sApp, "bin") & """")
+        Return CType(ApplicationHost.CreateApplicationHost(GetType(HostedExport), "/", sApp), HostedExport)
+    End Function
+
+    <Fact>
+    Public Sub BrowserBornElementIsRenderedByPhantomJsIntoThePdf()
+        Dim sElement As String = rdBrowserBornElementRenderer.WrapHtmlToBrowserBornTag("<svg><text>Chart of sales</text></svg>", BrowserBornRenderType.Svg)
+        Dim result() As String = mHost.Export(Report("<DIV>Before</DIV>" & sElement & "<DIV>After</DIV>" & DataTable("dt", 5)), {})
+        Dim sText As String = String.Join("", PdfPages(result(0)))
+        Assert.Matches("Before\s+Chart of sales\s+After", sText)
+        Dim sId As String = Text.RegularExpressions.Regex.Match(sElement, "id=""([^""]+)""").Groups(1).Value
+        Assert.Contains("Console output: Rendered element " & sId, result(1))
+    End Sub
+
+    <Fact>
+    Public Sub PhantomJsThatDoesNotEndInTimeIsReportedAsError()
+        File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "hang.sh"), "#!/bin/sh" & vbLf & "exec sleep 30" & vbLf)
+        RunTool("chmod", "+x """ & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "hang.sh") & """")
+        Dim sElement As String = rdBrowserBornElementRenderer.WrapHtmlToBrowserBornTag("<svg />", BrowserBornRenderType.Svg)
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() mHost.Export(Report(sElement), {"rdPhantomjsFilename", "hang.sh", "rdExportPhantomjsTimeout", "1"}))
+        Assert.Contains("Component PhantomJS timed out", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub FixSvgForExportMakesEachImageLinkAnXlinkOnce()
+        Dim sSvg As String = "<svg xmlns=""http://www.w3.org/2000/svg"" xmlns:xlink=""http://www.w3.org/1999/xlink"">" & _
+            "<clipPath id=""highcharts-1""><rect /></clipPath><clipPath id=""highcharts-2""><rect /></clipPath>" & _
+            "<g clip-path=""url(report.pdf#highcharts-1)""><image href=""logo.png"" /></g><g clip-path=""url(#highcharts-2)"" /></svg>"
+        Dim sFixed As String = rdBrowserBornElementRenderer.FixSvgForExport(sSvg)
+        Dim xml As New Xml.XmlDocument()
+        xml.LoadXml(sFixed)
+        Assert.Equal(1, Count(sFixed, "xlink:href="))
+        Assert.DoesNotContain("report.pdf", sFixed)
+        Assert.DoesNotContain("highcharts-1""", sFixed)
+    End Sub
+End Class
