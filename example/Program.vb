@@ -55,11 +55,12 @@ Public Class ExportHandler
             Dim xmlDefinition As New Xml.XmlDocument()
             xmlDefinition.Load(q("definition"))
             Dim stream As IO.Stream = New MemoryStream(File.ReadAllBytes(q("html")))
+            File.Delete(q("pdf"))
             Dim pdf As New rdPdf8.rdPdf8()
             pdf.BuildPdf(stream, q("pdf"), xmlDefinition, If(q("table"), ""), If(q("width"), ""), If(q("height"), ""))
             context.Response.Write(q("pdf"))
         Catch ex As Exception
-            context.Response.Write("Error: " & ex.ToString())
+            context.Response.Write("Error: " & ex.Message & If(ex.InnerException Is Nothing, "", " " & ex.InnerException.Message))
         End Try
     End Sub
 End Class

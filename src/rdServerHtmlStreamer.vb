@@ -137,9 +137,8 @@ Public Class rdServerHtmlStreamer
             If i <> -1 Then
                 AppendSubStream(iIndex, i - iIndex)
                 AppendString(sNewValue)
-                ' Advancing by sOldValue.Length characters equals the matched byte count only when
-                ' sOldValue is ASCII.
-                iIndex = i + sOldValue.Length
+                ' Offsets are bytes, so the match is skipped by its UTF-8 length.
+                iIndex = i + System.Text.Encoding.UTF8.GetByteCount(sOldValue)
             Else
                 AppendSubStream(iIndex)
                 Exit Do
@@ -162,7 +161,7 @@ Public Class rdServerHtmlStreamer
             End If
             CountOf = CountOf + 1
             ' Counts non-overlapping matches. For example, "aaaa" contains "aa" twice.
-            LastIndex = iIndex + sOldValue.Length
+            LastIndex = iIndex + System.Text.Encoding.UTF8.GetByteCount(sOldValue)
         Loop
     End Function
 
@@ -249,14 +248,14 @@ Public Class rdServerHtmlStreamer
         Dim iStartIndex, iLastIndexOf, iIndex As Integer
         iStartIndex = 0
         iIndex = 0
-        iLastIndexOf = 0
+        iLastIndexOf = -1
         Do
             iIndex = IndexOf(Search, iStartIndex)
             If Not (iIndex <> -1 And iIndex < endIndex) Then Exit Do
-            iStartIndex = iIndex + Search.Length
+            iStartIndex = iIndex + System.Text.Encoding.UTF8.GetByteCount(Search)
             iLastIndexOf = iIndex
         Loop
-        ' Returns 0, not -1, when no match lies before endIndex.
+        ' Returns -1 when no match lies before endIndex.
         Return iLastIndexOf
     End Function
 
@@ -403,7 +402,8 @@ Public Class rdServerHtmlStreamer
                     AppendString("&")
                     iLastIndexOf = iIndex + "{*amp;*}".Length
                 Else
-                    ' An unrecognised "{*" is not copied at its "{". Copying resumes at the "*".
+                    ' An unrecognised "{*" is kept as it is. Copying resumes at the "*".
+                    AppendString("{")
                     iLastIndexOf = iIndex + 1
                 End If
             Else
@@ -430,7 +430,7 @@ Public Class rdServerHtmlStreamer
             ' document.
             While sFile.StartsWith("<") = False Or sFile.StartsWith(">") = True
                 If sFile.StartsWith("../_SupportFiles") Then
-                    If specialFoldersUsed.Contains(sFile) Then
+                    If specialFoldersUsed.Contains(sFile & ".css") Then
                         Exit While
                     End If
                     sFile = sFile & ".css"
@@ -551,10 +551,10 @@ Friend Class BinarySearch
         iByteRead = stream.ReadByte
         While iByteRead <> -1
             If iSearchValueIndex > 0 Then
-                If iByteRead = baSearch(0) Then
-                    ' This is the latest byte inside a partial match that could begin a new match.
-                    ' On a mismatch, the scan rereads from here so overlapping starts are not
-                    ' skipped.
+                If iByteRead = baSearch(0) AndAlso reAlignmentPosition = 0 Then
+                    ' This is the earliest byte inside a partial match that could begin a new
+                    ' match. On a mismatch, the scan rereads from here so overlapping starts are
+                    ' not skipped.
                     reAlignmentPosition = stream.Position - 1
                 End If
             End If
