@@ -60,7 +60,7 @@ Public Class rdSecurity
             If bCheckRightsFromRoles Then
                 Dim rights As ArrayList = CType(HttpContext.Current.Session("rdAppRights"), ArrayList)
                 If Not IsNothing(rights) Then
-                    If rights.IndexOf(sRight) = -1 Then
+                    If rights.IndexOf(sRight) <> -1 Then
                         Return True
                     End If
                 End If
