@@ -22,8 +22,8 @@ Module cyrefenEncryption
                 UE = New UnicodeEncoding()
                 fs = New FileStream(FilePath, FileMode.Open, FileAccess.Read)
 
-                byts = UE.GetBytes("   ")
-                bytesRead = fs.Read(byts, 0, 6)
+                byts = UE.GetBytes("       ")
+                bytesRead = fs.Read(byts, 0, byts.Length)
                 fs.Close()
                 If bytesRead > 0 Then
                     Dim strIn As String
@@ -206,7 +206,7 @@ Module cyrefenEncryption
     'Decrypt file, password provided
     '==============================
     Friend Function DecryptFile(ByVal FilePath As String, ByVal Password As String) As Boolean
-        'this function calls the Overload that takes the given path and file
+        'this function decrypts what follows the given password's block, then saves it as XML
         Dim TargetPathAndFileName As String
         TargetPathAndFileName = FilePath
         Dim fs As FileStream
@@ -225,11 +225,13 @@ Module cyrefenEncryption
         ReDim byt(passwordCheck.Length - 1)
         fs.Position = cyrefenIdentifier.Length
         fs.Read(byt, 0, passwordCheck.Length)
+        fs.Read(tmpByte, 0, tmpFileSize)
         fs.Close()
         decryptPasswordCheck = DecryptByte(byt)
 
         If decryptPasswordCheck.Equals(Password) Then   'password ok; proceed
-            Dim MS As MemoryStream = DecryptFile(FilePath)
+            Dim MS As MemoryStream = DecryptToMemoryStream(tmpByte)
+            MS.Position = 0
             Dim xDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
             xDoc.Load(MS)
             xDoc.Save(FilePath)

@@ -10,9 +10,10 @@ Public Class rdUtilIntComparer
 
         If xi > yi Then
             Return 1
-        Else
+        ElseIf xi < yi Then
             Return -1
         End If
+        Return 0
     End Function
 
 End Class
