@@ -67,7 +67,7 @@ Namespace WebSupergoo.ABCpdf9
         End Function
 
         Private Function AddPage(ByVal sMediaBox As String) As Integer
-            Objects.Add(New PdfObject With {.IsPage = True, .MediaBox = sMediaBox})
+            Objects.Add(New PdfObject With {.MediaBox = sMediaBox})
             mPages.Add(Objects.Count - 1)
             If mPages.Count = 1 Then mPage = mPages(0)
             Return Objects.Count - 1

@@ -118,7 +118,6 @@ Namespace WebSupergoo.ABCpdf9
     ''' <summary>One entry of the object soup: the document (id 0), a page, or placed content.</summary>
     Friend Class PdfObject
         Public PageId As Integer = -1
-        Public IsPage As Boolean
         Public MediaBox As String
         Public Stream As New Text.StringBuilder()
         Public Info As New Dictionary(Of String, String)
