@@ -9,7 +9,7 @@ Public Class ConditionalPartTests
             "<rdCondPrintable1 rdCondition=""1 == 1"">Draft</rdCondPrintable1>" & _
             "<rdCondPrintable2 rdCondition=""rdPrintablePageNr == 1"">First page</rdCondPrintable2>" & _
             "<rdCondPrintable3 rdCondition=""2 &gt; 3"">Never</rdCondPrintable3>"
-        Dim sFooter As String = "Page rdPrintablePageNr of rdPrintablePageCount" & _
+        Dim sFooter As String = "Page rdPrintablePageNr of rdPrintablePageCount _Images/f.png" & _
             "<rdCondPrintable4 rdCondition=""rdPrintablePageNr == rdPrintablePageCount""> - last page</rdCondPrintable4>"
         Dim pages() As String = PdfPages(ExportStream(Report(DataTable("dt", 120), sHeader, sFooter), Definition()))
         Assert.True(pages.Length >= 3)
@@ -20,6 +20,7 @@ Public Class ConditionalPartTests
             Assert.Equal(If(i = pages.Length - 1, 1, 0), Count(pages(i), "last page"))
             ' The per-page header keeps the paths rewritten once for the work folder.
             Assert.Contains(" ../../_StyleSheets/print.css", pages(i))
+            Assert.Contains(" ../_Images/f.png", pages(i))
         Next
     End Sub
 
