@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Web
 Imports System.Web.Hosting
-Imports System.Web.SessionState
 Imports Xunit
 
 ''' <summary>The application host, made once over a test folder whose bin/ is this test's output.</summary>
@@ -27,12 +26,7 @@ Public Class HostedExport
     Inherits MarshalByRefObject
 
     Private Shared Function NewHostedRequest(ByVal constants() As String) As HttpContext
-        Dim bGlobalLock As Boolean = Trace.UseGlobalLock
-        Dim ctx As New HttpContext(New SimpleWorkerRequest("report.aspx", "", New StringWriter()))
-        SessionStateUtility.AddHttpSessionStateToContext(ctx, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), _
-            New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseUri, SessionStateMode.InProc, False))
-        HttpContext.Current = ctx
-        ctx.Application.Clear()
+        Dim ctx As HttpContext = NewRequest("", True)
         For i As Integer = 0 To constants.Length - 1 Step 2
             ctx.Application("rdConstant-" & constants(i)) = constants(i + 1)
         Next

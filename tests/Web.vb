@@ -16,13 +16,15 @@ Friend Module Web
     ''' <summary>What the last request built by NewRequest sent to the client.</summary>
     Friend Output As StringWriter
 
-    Function NewRequest(Optional ByVal sQuery As String = "") As HttpContext
+    ''' <summary>A request with a new session and empty Application; bHosted inside the application host.</summary>
+    Function NewRequest(Optional ByVal sQuery As String = "", Optional ByVal bHosted As Boolean = False) As HttpContext
         ' Trace reads its settings once; outside a hosted application that must happen before a
         ' request context exists, or Mono looks them up in a web.config it cannot map.
         HttpContext.Current = Nothing
         Dim bGlobalLock As Boolean = Trace.UseGlobalLock
         Output = New StringWriter()
-        Dim ctx As New HttpContext(New SimpleWorkerRequest("/", AppDomain.CurrentDomain.BaseDirectory, "report.aspx", sQuery, Output))
+        Dim ctx As New HttpContext(If(bHosted, New SimpleWorkerRequest("report.aspx", sQuery, Output), _
+            New SimpleWorkerRequest("/", AppDomain.CurrentDomain.BaseDirectory, "report.aspx", sQuery, Output)))
         SessionStateUtility.AddHttpSessionStateToContext(ctx, New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), _
             New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseUri, SessionStateMode.InProc, False))
         ctx.Application.Clear()
