@@ -80,8 +80,8 @@ Public Class rdPhantomjsWrapper
     End Function
 
     ' get console output from process
-    Private Shared outputFromProcess As New StringBuilder()
-    Private Shared errorFromProcess As New StringBuilder()
+    Private outputFromProcess As New StringBuilder()
+    Private errorFromProcess As New StringBuilder()
 
     Private Sub OutputFromProcessHandler(ByVal sendingProcess As Object, _
             ByVal outLine As DataReceivedEventArgs)

@@ -73,6 +73,10 @@ Public Class BrowserBornTests
         Assert.Matches("Before\s+Chart of sales\s+After", sText)
         Dim sId As String = Text.RegularExpressions.Regex.Match(sElement, "id=""([^""]+)""").Groups(1).Value
         Assert.Contains("Console output: Rendered element " & sId, result(1))
+        ' The next export's console output is its own alone.
+        Dim sNext As String = Host().Export(Report(rdBrowserBornElementRenderer.WrapHtmlToBrowserBornTag("<svg />", BrowserBornRenderType.Svg)), {})(1)
+        Assert.Equal(1, Count(sNext, "Rendered element "))
+        Assert.DoesNotContain(sId, sNext)
     End Sub
 
     <Fact>
