@@ -309,7 +309,6 @@ Namespace WebSupergoo.ABCpdf9
             Dim maxChars As Integer = Math.Max(1, CInt(Math.Floor(width / CharWidth)))
             Dim lines As New List(Of LayoutUnit)
             Dim line As New StringBuilder()
-            Dim lineStart As Integer = 0
             Dim marks As New Queue(Of KeyValuePair(Of Integer, String))(inline.Marks)
             Dim lineTags As New List(Of String)
             Dim pos As Integer = 0
