@@ -8,6 +8,8 @@ Public Class rdInternational
     Private Shared UserCulture As CultureInfo
     Private Shared SpecificCulture As CultureInfo
     Private Shared sPrevSpecificCulture As String
+    ' Each cached name is read and set with its culture, so no request gets another's culture.
+    Private Shared ReadOnly oCultureLock As New Object()
 
     Private Shared sPrevServerCulture As String
     Private Shared ServerCulture As CultureInfo
@@ -82,44 +84,48 @@ Public Class rdInternational
                 sUserLanguage = sUserCulture
             End If
         End If
-        ' requested same user culture
-        If sUserLanguage = sPrevUserCulture Then
-            Return UserCulture
-        End If
-        ' Browser passed an invalide user language name.
-        Try
-            UserCulture = CultureInfo.CreateSpecificCulture(sUserLanguage)
-        Catch
+        SyncLock oCultureLock
+            ' requested same user culture
+            If sUserLanguage = sPrevUserCulture Then
+                Return UserCulture
+            End If
+            ' Browser passed an invalide user language name.
             Try
-                UserCulture = CultureInfo.CreateSpecificCulture(sUserLanguage.Substring(0, sUserLanguage.IndexOf("-")))
+                UserCulture = CultureInfo.CreateSpecificCulture(sUserLanguage)
             Catch
-                UserCulture = rdInternational.GetServerCulture '' (default) 
+                Try
+                    UserCulture = CultureInfo.CreateSpecificCulture(sUserLanguage.Substring(0, sUserLanguage.IndexOf("-")))
+                Catch
+                    UserCulture = rdInternational.GetServerCulture '' (default) 
+                End Try
             End Try
-        End Try
-        ' store user language and culture propertyinto local variable for performance
-        sPrevUserCulture = sUserLanguage
-        Return UserCulture
+            ' store user language and culture propertyinto local variable for performance
+            sPrevUserCulture = sUserLanguage
+            Return UserCulture
+        End SyncLock
     End Function
 
     ' used when user language same as report language
     Public Shared Function GetSpecificCulture(ByVal sUserLanguage As String) As CultureInfo
-        ' requested same user culture
-        If sUserLanguage = sPrevSpecificCulture Then
-            Return SpecificCulture
-        End If
-        ' Browser passed an invalide user language name.
-        Try
-            SpecificCulture = CultureInfo.CreateSpecificCulture(sUserLanguage)
-        Catch
+        SyncLock oCultureLock
+            ' requested same user culture
+            If sUserLanguage = sPrevSpecificCulture Then
+                Return SpecificCulture
+            End If
+            ' Browser passed an invalide user language name.
             Try
-                SpecificCulture = CultureInfo.CreateSpecificCulture(sUserLanguage.Substring(0, sUserLanguage.IndexOf("-")))
+                SpecificCulture = CultureInfo.CreateSpecificCulture(sUserLanguage)
             Catch
-                SpecificCulture = rdInternational.GetServerCulture '' (default) 
+                Try
+                    SpecificCulture = CultureInfo.CreateSpecificCulture(sUserLanguage.Substring(0, sUserLanguage.IndexOf("-")))
+                Catch
+                    SpecificCulture = rdInternational.GetServerCulture '' (default) 
+                End Try
             End Try
-        End Try
-        ' store user language and culture propertyinto local variable for performance
-        sPrevSpecificCulture = sUserLanguage
-        Return SpecificCulture
+            ' store user language and culture propertyinto local variable for performance
+            sPrevSpecificCulture = sUserLanguage
+            Return SpecificCulture
+        End SyncLock
     End Function
 
     Public Shared Function GetServerCulture() As CultureInfo

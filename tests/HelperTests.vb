@@ -29,6 +29,28 @@ Public Class HelperTests
     End Sub
 
     <Fact>
+    Public Sub ConcurrentRequestsEachGetTheirOwnCulture()
+        Dim contexts() As System.Web.HttpContext = {NewRequest(), NewRequest()}
+        Dim sLanguages() As String = {"de-DE", "fr-FR"}
+        Dim iWrong As Integer = 0
+        Dim threads(1) As Threading.Thread
+        For t As Integer = 0 To 1
+            Dim ctx As System.Web.HttpContext = contexts(t), sLanguage As String = sLanguages(t)
+            ctx.Session("rdUserCulture") = sLanguage
+            threads(t) = New Threading.Thread(Sub()
+                                                  System.Web.HttpContext.Current = ctx
+                                                  For i As Integer = 1 To 20000
+                                                      If rdInternational.GetUserCulture().Name <> sLanguage Then Threading.Interlocked.Increment(iWrong)
+                                                      If rdInternational.GetSpecificCulture(sLanguage).Name <> sLanguage Then Threading.Interlocked.Increment(iWrong)
+                                                  Next
+                                              End Sub)
+        Next
+        Array.ForEach(threads, Sub(th) th.Start())
+        Array.ForEach(threads, Sub(th) th.Join())
+        Assert.Equal(0, iWrong)
+    End Sub
+
+    <Fact>
     Public Sub HtmlAttributesAndClassesAreAddedOrAppended()
         Dim sDiv As String = "<div id=""a"">x</div>"
         HTMLUtility.addAttribute("title", "t", sDiv)
