@@ -187,8 +187,7 @@ Imports WebSupergoo.ABCpdf9
                         Dim iLengEndIndx As Integer = 0
                         Dim sTagNameEnd As String
                         ' A header that does not parse leaves xDoc empty, so no conditional parts
-                        ' are found. The footer load further down has no such guard and throws
-                        ' instead.
+                        ' are found. The footer load further down does the same.
                         Try
                             xDoc.LoadXml(sHeadCondHtml)
                         Catch
@@ -297,7 +296,12 @@ Imports WebSupergoo.ABCpdf9
                         Dim iLengEndIndx As Integer = 0
                         Dim sTagNameEnd As String
 
-                        xDoc.LoadXml(sFootCondHtml)
+                        ' A footer that does not parse keeps its parts as they are, with no per-page rebuild.
+                        Try
+                            xDoc.LoadXml(sFootCondHtml)
+                        Catch
+                            bIsConditionalFooter = False
+                        End Try
 
                         Dim xcond1 As XmlNodeList = xDoc.SelectNodes("*//*[starts-with(local-name(), 'rdCondPrintable')]")
 

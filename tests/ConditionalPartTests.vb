@@ -25,11 +25,13 @@ Public Class ConditionalPartTests
     End Sub
 
     <Fact>
-    Public Sub HeaderThatIsNotXmlKeepsItsPartsAndExports()
+    Public Sub HeaderAndFooterThatAreNotXmlKeepTheirPartsAndExport()
         NewRequest()
         Dim sHeader As String = "<DIV>Sales&nbsp;Report</DIV><rdCondPrintable1 rdCondition=""rdPrintablePageNr == 1"">First page</rdCondPrintable1>"
-        Dim pages() As String = PdfPages(ExportStream(Report(DataTable("dt", 60), sHeader), Definition()))
+        Dim sFooter As String = "<DIV>Sales&nbsp;Report</DIV><rdCondPrintable2 rdCondition=""rdPrintablePageNr == 2"">Second page</rdCondPrintable2>"
+        Dim pages() As String = PdfPages(ExportStream(Report(DataTable("dt", 60), sHeader, sFooter), Definition()))
         Assert.True(pages.Length >= 2)
         Assert.All(pages, Sub(p) Assert.Contains("First page", p))
+        Assert.All(pages, Sub(p) Assert.Contains("Second page", p))
     End Sub
 End Class
