@@ -1900,7 +1900,9 @@ endOfRepLoop:
                 Next
                 _doneEvent.WaitOne()
                 For forCounter As Integer = 0 To threadState.Length - 1
-                    If Not IsNothing(threadState(forCounter).theID) Then
+                    If threadState(forCounter).isFailed = True Then
+                        Throw New Exception("There was an error generating the PDF.", threadState(forCounter).exception)
+                    ElseIf Not IsNothing(threadState(forCounter).theID) Then
                         generatedFileIds(forCounter) = threadState(forCounter).theID
                         If forCounter = 0 Then
                             iConcatId = threadState(forCounter).theID

@@ -26,12 +26,15 @@ Public Class ExportPathTests
         Try
             Dim xmlDef As New Xml.XmlDocument()
             xmlDef.LoadXml("<Report ID=""r""><Body /></Report>")
-            Dim stream As Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes(Report(DataTable("dt", 5))))
-            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Call New rdPdf8().BuildPdf(stream, Path.Combine(sRelative, "report.pdf"), xmlDef, ""))
-            Assert.Equal("There was an error generating the PDF.", ex.Message)
-            Assert.IsAssignableFrom(Of IOException)(ex.InnerException)
-            Trace.Flush()
-            Assert.Contains(ex.InnerException.GetType().FullName, listener.ToString())
+            ' A small report, and a large one that is cut into chunks.
+            For Each sHtml As String In {Report(DataTable("dt", 5)), Report(DataTable("dt", 2600, " title=""" & New String("x"c, 2000) & """"))}
+                Dim stream As Stream = New MemoryStream(Text.Encoding.UTF8.GetBytes(sHtml))
+                Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Call New rdPdf8().BuildPdf(stream, Path.Combine(sRelative, "report.pdf"), xmlDef, ""))
+                Assert.Equal("There was an error generating the PDF.", ex.Message)
+                Assert.IsAssignableFrom(Of IOException)(ex.InnerException)
+                Trace.Flush()
+                Assert.Contains(ex.InnerException.GetType().FullName, listener.ToString())
+            Next
         Finally
             Trace.Listeners.Remove("test")
             Directory.Delete(sRelative, True)
