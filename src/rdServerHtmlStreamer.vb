@@ -515,20 +515,23 @@ Public Class rdServerHtmlStreamer
         If elementEndIndex = -1 Then Return Nothing
         elementEndIndex += sElementName_Close.Length
         depth = 0
-        ' Counts "<name" openings nested between the start tag and the first closing tag. Each one
-        ' pushes the end past one more closing tag. For example, "<div>k<div>x</div></div>"
-        ' returns the whole string: depth 1 moves the end from 18 to 24.
+        ' Counts "<name" openings nested between the start tag and the end found so far. Each one
+        ' pushes the end past one more closing tag, and openings passed on the way count too. For
+        ' example, "<div>k<div>x</div></div>" returns the whole string: depth 1 moves the end
+        ' from 18 to 24.
         sTagHopper = IndexOf(sElementName_Open, elementStartIndex + 1)
-        While sTagHopper <> -1 AndAlso sTagHopper < elementEndIndex
-            depth += 1
-            sTagHopper = IndexOf(sElementName_Open, sTagHopper + 1)
-        End While
-
-        For i = 0 To depth - 1
+        i = 0
+        Do
+            While sTagHopper <> -1 AndAlso sTagHopper < elementEndIndex
+                depth += 1
+                sTagHopper = IndexOf(sElementName_Open, sTagHopper + 1)
+            End While
+            If i = depth Then Exit Do
             elementEndIndex = IndexOf(sElementName_Close, elementEndIndex)
             If elementEndIndex = -1 Then Return Nothing
             elementEndIndex += sElementName_Close.Length
-        Next
+            i += 1
+        Loop
 
         Return SubString(elementStartIndex, elementEndIndex - elementStartIndex)
     End Function

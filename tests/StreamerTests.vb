@@ -43,6 +43,8 @@ Public Class StreamerTests
         Assert.Equal("<div>k<div>x</div></div>", hs.FindElementByKeyword("k", "div", iStart, iEnd))
         Assert.Equal(8, iStart)
         Assert.Equal(32, iEnd)
+        ' Children that open after an earlier child has closed count too.
+        Assert.Equal("<div>k<div>a</div><div>b</div></div>", Streamer("<div>k<div>a</div><div>b</div></div>!").FindElementByKeyword("k", "div", iStart, iEnd))
         Assert.Null(Streamer("<p>zz</p>k</div>").FindElementByKeyword("k", "div", iStart, iEnd))
         Assert.Null(Streamer("<div>zz").FindElementByKeyword("zz", "div", iStart, iEnd))
         Assert.Null(Streamer("<div>k</div>").FindElementByKeyword("k", "div", iStart, iEnd, 7))
