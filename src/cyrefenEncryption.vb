@@ -113,11 +113,11 @@ Module cyrefenEncryption
             result = unic.GetString(byts)
         End If
 
-        'look for encoding; if encoding is undefined, return string as is.
+        'look for encoding in the XML declaration; if encoding is undefined, return string as is.
         Dim index As Integer = result.ToUpper().IndexOf("ENCODING")
-        If index > -1 Then
-            Dim b As Integer = result.IndexOf("""", index + 1)
-            Dim c As Integer = result.IndexOf("""", b + 1)
+        If index > -1 AndAlso index < result.IndexOf("?>") Then
+            Dim b As Integer = result.IndexOfAny({""""c, "'"c}, index + 1)
+            Dim c As Integer = result.IndexOf(result(b), b + 1)
             strEncoding = result.Substring(b + 1, c - b - 1)
         End If
 
@@ -149,18 +149,19 @@ Module cyrefenEncryption
             result = unic.GetString(encc)
         End If
 
-        'look for encoding; if encoding is undefined, return string as is.
+        'look for encoding in the XML declaration; if encoding is undefined, return string as is.
         Dim index As Integer = result.ToUpper().IndexOf("ENCODING")
-        If index > -1 Then
-            Dim b As Integer = result.IndexOf("""", index + 1)
-            Dim c As Integer = result.IndexOf("""", b + 1)
+        If index > -1 AndAlso index < result.IndexOf("?>") Then
+            Dim b As Integer = result.IndexOfAny({""""c, "'"c}, index + 1)
+            Dim c As Integer = result.IndexOf(result(b), b + 1)
             strEncoding = result.Substring(b + 1, c - b - 1)
         End If
 
 
         If strEncoding.Length > 0 Then
             enc = System.Text.Encoding.GetEncoding(strEncoding)
-            result = enc.GetString(encc)
+            ' The bytes were made as UTF-8 above, whatever encoding the declaration names.
+            result = Text.Encoding.UTF8.GetString(encc)
 
         Else
             result = result

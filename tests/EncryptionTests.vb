@@ -43,6 +43,8 @@ Public Class EncryptionTests
         Dim xml As New Xml.XmlDocument()
         xml.LoadXml("<?xml version=""1.0"" encoding=""utf-8""?><Report ID=""é"" />")
         Assert.Contains("ID=""é""", cyrefenEncryption.DecryptFileWithEncodingXml(xml))
+        xml.LoadXml("<?xml version=""1.0"" encoding=""utf-16""?><Report ID=""é"" />")
+        Assert.Equal(xml.OuterXml, cyrefenEncryption.DecryptFileWithEncodingXml(xml))
         Assert.Equal("<a>b</a>", cyrefenEncryption.DecryptFileWithEncoding(Encoding.ASCII.GetBytes("<a>b</a>")))
     End Sub
 End Class
