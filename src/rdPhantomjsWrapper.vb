@@ -76,6 +76,7 @@ Public Class rdPhantomjsWrapper
             Throw New Exception(sError)
         End If
 
+        success = True
         Return success
     End Function
 
