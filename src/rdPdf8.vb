@@ -1215,7 +1215,13 @@ Imports WebSupergoo.ABCpdf9
                     Next
                 End If
             Catch ex As Exception
-                ' The inner exception carries the actual failure.
+                ' The documents and the body work files are released before the failure is passed
+                ' on. The inner exception carries the actual failure.
+                xConcat.Dispose()
+                xConcatTHTM.Dispose()
+                docPdfNorm.Dispose()
+                File.Delete(sTempHtml)
+                File.Delete(sTempTableHtml)
                 Throw New Exception("There was an error generating the PDF.", ex)
             End Try
 
@@ -2809,7 +2815,8 @@ endOfStitchLoop:
         xConcatTHTM.Dispose()
 
         ' File.Delete does not throw for a missing file, so names that were never created in this
-        ' run can be listed here. None of this cleanup runs if an earlier step throws.
+        ' run can be listed here. None of this cleanup runs if an earlier step throws; a rendering
+        ' failure in the small-report path releases the documents and body work files itself.
         File.Delete(sTempHeadHtml)
         File.Delete(sHeadHtmlPdf)
         File.Delete(sTempFootHtml)
