@@ -1778,6 +1778,9 @@ endOfRepLoop:
                         End If
                         sChunk = sChunk.Substring(0, iCutPos)
                         sChunk &= "</TABLE></DIV></BODY></HTML>"
+                        ' The first chunk starts with the byte order mark that ReplaceStrings wrote
+                        ' (3 bytes, 1 character), so its offsets are 2 short of the stream's byte
+                        ' offsets: both steps land on the start of the cut marker.
                         If bRowEndCut = True Then
                             iChunkStart = iChunkStart + (iCutPos - 10)
                         Else
