@@ -454,11 +454,10 @@ Imports WebSupergoo.ABCpdf9
         bDisableRepeatHeader = False
         bTableHeadHasbeenInserted = False
         iLastTabReb = 0
-        ' Despite the name, this selects the HTML engine and is cast to EngineType: 0 when the
-        ' rendering type is MSHTML, 1 otherwise.
-        Dim iBrowserWidth As Integer = 1
+        ' The HTML engine: MSHtml when the rendering type is MSHTML, Gecko otherwise.
+        Dim eHtmlEngine As EngineType = EngineType.Gecko
         If rdState.GetApplicationConstant("rdConstant-rdPdfRenderingType").ToUpper = "MSHTML" Then
-            iBrowserWidth = 0
+            eHtmlEngine = EngineType.MSHtml
         End If
         Dim xmlPageFooter As XmlElement = xmlReportDefinition.SelectSingleNode("//*/PrintablePaging")
         ' For string input, the header and footer flags come from the definition. The stream
@@ -689,7 +688,7 @@ Imports WebSupergoo.ABCpdf9
         ' AddTags must stay on: the header-repeat logic depends on GetTagRects and GetTagIDs,
         ' which only report tagged elements. The timeout is 1,200,000 ms, which is 20 minutes.
         Dim xConcat As Doc = New Doc()
-        xConcat.HtmlOptions.Engine = CType(iBrowserWidth, EngineType)
+        xConcat.HtmlOptions.Engine = eHtmlEngine
         xConcat.MediaBox.String = "0 0 " & nExportPageWidth & " " & nExportPageHeight
         xConcat.HtmlOptions.BrowserWidth = 0
         xConcat.SetInfo(0, "License", "YOUR-ABCPDF-LICENSE-KEY")
@@ -716,7 +715,7 @@ Imports WebSupergoo.ABCpdf9
         ' images.
         Dim xConcatTHTM As Doc = New Doc()
         xConcatTHTM.MediaBox.String = "0 0 " & nExportPageWidth & " " & nExportPageHeight
-        xConcatTHTM.HtmlOptions.Engine = CType(iBrowserWidth, EngineType)
+        xConcatTHTM.HtmlOptions.Engine = eHtmlEngine
         xConcatTHTM.HtmlOptions.BrowserWidth = 0
         xConcat.SetInfo(0, "License", "YOUR-ABCPDF-LICENSE-KEY")
         xConcatTHTM.HtmlOptions.AddTags = True
@@ -734,15 +733,15 @@ Imports WebSupergoo.ABCpdf9
                 dHeadFootScale = 1
             End If
             Dim xHeadDoc As Doc = New Doc()
-            subInitalizeDocument(xHeadDoc, iBrowserWidth)
-            If iBrowserWidth = 1 Then
-                ' With engine 1 the scroll height is returned by an onload script and scaled to
-                ' 85%.
+            subInitalizeDocument(xHeadDoc, eHtmlEngine)
+            If eHtmlEngine = EngineType.Gecko Then
+                ' With the Gecko engine the scroll height is returned by an onload script and scaled
+                ' to 85%.
                 xHeadDoc.HtmlOptions.OnLoadScript = "document.documentElement.abcpdf =document.documentElement.scrollHeight"
             End If
             Dim iHeadID As Integer = xHeadDoc.AddImageUrl(sHeaderUrl)
             Dim dHeadHeight As Double = xHeadDoc.GetInfoInt(iHeadID, "ScrollHeight")
-            If iBrowserWidth = 1 Then
+            If eHtmlEngine = EngineType.Gecko Then
                 dHeadHeight = CDbl(xHeadDoc.HtmlOptions.GetScriptReturn(iHeadID))
                 dHeadHeight = 0.85 * dHeadHeight
             End If
@@ -770,13 +769,13 @@ Imports WebSupergoo.ABCpdf9
                 dHeadFootScale = 1
             End If
             Dim xDocF As Doc = New Doc()
-            subInitalizeDocument(xDocF, iBrowserWidth)
-            If iBrowserWidth = 1 Then
+            subInitalizeDocument(xDocF, eHtmlEngine)
+            If eHtmlEngine = EngineType.Gecko Then
                 xDocF.HtmlOptions.OnLoadScript = "document.documentElement.abcpdf =document.documentElement.scrollHeight"
             End If
             Dim iFootId As Integer = xDocF.AddImageUrl(sFooterUrl)
             Dim dFooterHeight As Double = xDocF.GetInfoInt(iFootId, "ScrollHeight")
-            If iBrowserWidth = 1 Then
+            If eHtmlEngine = EngineType.Gecko Then
                 dFooterHeight = CDbl(xDocF.HtmlOptions.GetScriptReturn(iFootId))
                 dFooterHeight = 0.85 * dFooterHeight
             End If
@@ -1703,7 +1702,7 @@ endOfRepLoop:
                 Loop While xConcatTHTM.PageCount <> xConcat.PageCount
             End If
             docPdfNorm.HtmlOptions.BrowserWidth = 0
-            docPdfNorm.HtmlOptions.Engine = CType(iBrowserWidth, EngineType)
+            docPdfNorm.HtmlOptions.Engine = eHtmlEngine
             If bRepeatTableHeader = True Then
                 ' The header-source document is saved and read back into docPdfNorm, and
                 ' AddImageDoc takes its header images from there.
@@ -2315,7 +2314,7 @@ endOfStitchLoop:
             xChunkDoc.HtmlOptions.AddTags = True
             xChunkDoc.HtmlOptions.Timeout = 1200000
             xChunkDoc.HtmlOptions.AddLinks = True
-            xChunkDoc.HtmlOptions.Engine = CType(iBrowserWidth, EngineType)
+            xChunkDoc.HtmlOptions.Engine = eHtmlEngine
             xChunkDoc.SetInfo(0, "AddLinksToIDs", "0")
             xChunkDoc.MediaBox.String = "0 0 " & nExportPageWidth & " " & nExportPageHeight
             ' Chunk pages use the same body rectangle as the chained pages, including the space
@@ -2329,7 +2328,7 @@ endOfStitchLoop:
                 xChunkDoc.HtmlOptions.AddTags = True
                 xChunkDoc.HtmlOptions.Timeout = 1200000
                 xChunkDoc.HtmlOptions.AddLinks = True
-                xChunkDoc.HtmlOptions.Engine = CType(iBrowserWidth, EngineType)
+                xChunkDoc.HtmlOptions.Engine = eHtmlEngine
                 xChunkDoc.SetInfo(0, "AddLinksToIDs", "0")
                 xChunkDoc.HtmlOptions.Timeout = 1200000
                 xChunkDoc.HtmlOptions.BrowserWidth = 0
@@ -2379,7 +2378,7 @@ endOfStitchLoop:
                 Dim iFindHtmEl As Integer = sHeadHtml.IndexOf("<SCRIPT")
                 Dim iFindHtmElEnd As Integer = sHeadHtml.LastIndexOf("</SCRIPT>")
                 sHeadHtml = sHeadHtml.Remove(iFindHtmEl, iFindHtmElEnd - iFindHtmEl)
-                xConcat.HtmlOptions.Engine = CType(iBrowserWidth, EngineType)
+                xConcat.HtmlOptions.Engine = eHtmlEngine
                 xConcat.Rect.String = nRectMrgnLeft & " " & nRectMrgnTop & " " & nRectMrgnRigt & " " & nRectHeadTop
 
                 Dim sPageHeaderXml As String = Nothing
