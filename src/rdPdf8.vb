@@ -99,7 +99,7 @@ Imports WebSupergoo.ABCpdf9
         ' stream.
         streamHtml.Position = 0
         rdHS = New rdServerHtmlStreamer(streamHtml, CStr(HttpContext.Current.Session("rdDataCacheLocation")))
-        Dim xPageHeader As XmlElement
+        Dim xPrintablePaging As XmlElement
         Dim iLocTHStartPos As Integer
         Dim val(0, 1) As String
         val(0, 0) = "^fixme!"
@@ -129,11 +129,11 @@ Imports WebSupergoo.ABCpdf9
             End While
         End If
         'end of code added
-        xPageHeader = xmlReportDefinition.SelectSingleNode("//*/PrintablePaging")
+        xPrintablePaging = xmlReportDefinition.SelectSingleNode("//*/PrintablePaging")
         Dim iIndDiff As Integer
-        If Not IsNothing(xPageHeader) Then
+        If Not IsNothing(xPrintablePaging) Then
             iIndDiff = 0
-            If Not IsNothing(xPageHeader.SelectSingleNode("PageHeader")) Then
+            If Not IsNothing(xPrintablePaging.SelectSingleNode("PageHeader")) Then
                 If rdHS.IndexOf("<SPAN id=""rdPageHeader""", 0) <> -1 Then
                     bDrawHeader = True
                     Dim sHeadHtml As String = Nothing
@@ -254,7 +254,7 @@ Imports WebSupergoo.ABCpdf9
                     bDrawHeader = False
                 End If
             End If
-            If Not IsNothing(xPageHeader.SelectSingleNode("PageFooter")) Then
+            If Not IsNothing(xPrintablePaging.SelectSingleNode("PageFooter")) Then
                 If rdHS.IndexOf("<SPAN id=""rdPageFooter""", 0) <> -1 Then
                     iIndDiff = 0
                     bDrawFooter = True
@@ -325,8 +325,8 @@ Imports WebSupergoo.ABCpdf9
 
                     ' PdfPaddingOffset is read as a whole number of points; non-numeric text makes
                     ' CInt throw.
-                    If Not IsNothing(xPageHeader.SelectSingleNode("PageFooter").Attributes("PdfPaddingOffset")) Then
-                        nFooterPadding = CInt(xPageHeader.SelectSingleNode("PageFooter").Attributes("PdfPaddingOffset").Value)
+                    If Not IsNothing(xPrintablePaging.SelectSingleNode("PageFooter").Attributes("PdfPaddingOffset")) Then
+                        nFooterPadding = CInt(xPrintablePaging.SelectSingleNode("PageFooter").Attributes("PdfPaddingOffset").Value)
                     End If
                 Else
                     bDrawFooter = False
@@ -431,22 +431,22 @@ Imports WebSupergoo.ABCpdf9
         ' rendering.
         bUseMultiThreadPdfGeneration = (HttpContext.Current.Application.Get("rdConstant-rdMultiThreadPdfGeneration") <> "False")
 
-        Dim sPdfExpLargeTables As String = sPdfFilename.Substring(sPdfFilename.LastIndexOf("."))
+        Dim sPdfExtension As String = sPdfFilename.Substring(sPdfFilename.LastIndexOf("."))
         '** Start : Declaration of file names as variables **
-        Dim sFirstPDF As String = sPdfFilename.Replace(sPdfExpLargeTables, "-Work.pdf")
-        Dim sTempPDF As String = sPdfFilename.Replace(sPdfExpLargeTables, "-Work2.pdf")
-        Dim sTempHtml As String = sPdfFilename.Replace(sPdfExpLargeTables, "-Work.htm")
-        Dim sTempTableHtml As String = sPdfFilename.Replace(sPdfExpLargeTables, "-WorkTableHeader.htm")
-        Dim sTempHeadHtml As String = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlHeader.htm")
-        Dim sTempHeadCondHtml As String = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlCondHeader.htm")
-        Dim sHeadHtmlPdf As String = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlHeader.pdf")
-        Dim sTempFootHtml As String = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlFooter.htm")
-        Dim sTempFootCondHtml As String = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlCondFooter.htm")
-        Dim sFootHtmlPdf As String = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlFooter.pdf")
-        Dim sTempTableHeadHtml As String = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlTableHeader.htm")
-        Dim sTableHeadPdf As String = sPdfFilename.Replace(sPdfExpLargeTables, "-PdfTableHeader.pdf")
-        Dim sPdfExportTableHead As String = sPdfFilename.Replace(sPdfExpLargeTables, "-landscapeTableHeader.pdf")
-        Dim sTempFilename As String = sPdfFilename.Replace(sPdfExpLargeTables, "-TableHeaderSource.pdf")
+        Dim sFirstPDF As String = sPdfFilename.Replace(sPdfExtension, "-Work.pdf")
+        Dim sTempPDF As String = sPdfFilename.Replace(sPdfExtension, "-Work2.pdf")
+        Dim sTempHtml As String = sPdfFilename.Replace(sPdfExtension, "-Work.htm")
+        Dim sTempTableHtml As String = sPdfFilename.Replace(sPdfExtension, "-WorkTableHeader.htm")
+        Dim sTempHeadHtml As String = sPdfFilename.Replace(sPdfExtension, "-HtmlHeader.htm")
+        Dim sTempHeadCondHtml As String = sPdfFilename.Replace(sPdfExtension, "-HtmlCondHeader.htm")
+        Dim sHeadHtmlPdf As String = sPdfFilename.Replace(sPdfExtension, "-HtmlHeader.pdf")
+        Dim sTempFootHtml As String = sPdfFilename.Replace(sPdfExtension, "-HtmlFooter.htm")
+        Dim sTempFootCondHtml As String = sPdfFilename.Replace(sPdfExtension, "-HtmlCondFooter.htm")
+        Dim sFootHtmlPdf As String = sPdfFilename.Replace(sPdfExtension, "-HtmlFooter.pdf")
+        Dim sTempTableHeadHtml As String = sPdfFilename.Replace(sPdfExtension, "-HtmlTableHeader.htm")
+        Dim sTableHeadPdf As String = sPdfFilename.Replace(sPdfExtension, "-PdfTableHeader.pdf")
+        Dim sPdfExportTableHead As String = sPdfFilename.Replace(sPdfExtension, "-landscapeTableHeader.pdf")
+        Dim sTempFilename As String = sPdfFilename.Replace(sPdfExtension, "-TableHeaderSource.pdf")
         Dim sBrowserTest As String = sPdfFilename.Replace(".pdf", "-BrowserTest.pdf")
         '**End : Declaration of file names as variables **
 
@@ -459,34 +459,34 @@ Imports WebSupergoo.ABCpdf9
         If rdState.GetApplicationConstant("rdConstant-rdPdfRenderingType").ToUpper = "MSHTML" Then
             eHtmlEngine = EngineType.MSHtml
         End If
-        Dim xmlPageFooter As XmlElement = xmlReportDefinition.SelectSingleNode("//*/PrintablePaging")
+        Dim xmlPrintablePaging As XmlElement = xmlReportDefinition.SelectSingleNode("//*/PrintablePaging")
         ' For string input, the header and footer flags come from the definition. The stream
         ' overload has already set them from the markup actually present.
-        If bIsStream = False AndAlso IsNothing(xmlPageFooter) = False Then
+        If bIsStream = False AndAlso IsNothing(xmlPrintablePaging) = False Then
             bDrawPageHeadFoot = True
-            Dim xmlPageHeader As XmlElement = xmlPageFooter.SelectSingleNode("PageHeader")
+            Dim xmlPageHeader As XmlElement = xmlPrintablePaging.SelectSingleNode("PageHeader")
             If IsNothing(xmlPageHeader) = False Then
                 bDrawHeader = True
             End If
-            If IsNothing(xmlPageFooter.SelectSingleNode("PageFooter")) = False Then
+            If IsNothing(xmlPrintablePaging.SelectSingleNode("PageFooter")) = False Then
                 bDrawFooter = True
             End If
         End If
         Dim nHeaderScale As Single = 1.0F
 
-        If IsNothing(xmlPageFooter) = False Then
-            If (xmlPageFooter.GetAttribute("MarginLeft").Length > 0) Then
+        If IsNothing(xmlPrintablePaging) = False Then
+            If (xmlPrintablePaging.GetAttribute("MarginLeft").Length > 0) Then
                 ' Margins are given in inches and stored in points. Example: 0.75 becomes 54.
-                nExportMarginLeft = CSng(CDbl(xmlPageFooter.GetAttribute("MarginLeft")) * 72)
+                nExportMarginLeft = CSng(CDbl(xmlPrintablePaging.GetAttribute("MarginLeft")) * 72)
             End If
-            If (xmlPageFooter.GetAttribute("MarginBottom").Length > 0) Then
-                nExportMarginBottom = CSng(CDbl(xmlPageFooter.GetAttribute("MarginBottom")) * 72)
+            If (xmlPrintablePaging.GetAttribute("MarginBottom").Length > 0) Then
+                nExportMarginBottom = CSng(CDbl(xmlPrintablePaging.GetAttribute("MarginBottom")) * 72)
             End If
-            If (xmlPageFooter.GetAttribute("MarginTop").Length > 0) Then
-                nExportMarginTop = CSng(CDbl(xmlPageFooter.GetAttribute("MarginTop")) * 72)
+            If (xmlPrintablePaging.GetAttribute("MarginTop").Length > 0) Then
+                nExportMarginTop = CSng(CDbl(xmlPrintablePaging.GetAttribute("MarginTop")) * 72)
             End If
-            If (xmlPageFooter.GetAttribute("MarginRight").Length > 0) Then
-                nExportMarginRight = CSng(CDbl(xmlPageFooter.GetAttribute("MarginRight")) * 72)
+            If (xmlPrintablePaging.GetAttribute("MarginRight").Length > 0) Then
+                nExportMarginRight = CSng(CDbl(xmlPrintablePaging.GetAttribute("MarginRight")) * 72)
             End If
 
             ' A numeric height is in inches. The names give fixed content heights: 684 for
@@ -538,7 +538,7 @@ Imports WebSupergoo.ABCpdf9
         Dim sFooterUrl As String = Nothing
         Dim sHeadHtml As String = Nothing
         Dim sFootHtml As String = Nothing
-        If IsNothing(xmlPageFooter) = False Then
+        If IsNothing(xmlPrintablePaging) = False Then
             If bDrawHeader = True Then
                 If bIsStream = True Then
                     sHeadHtml = sStreamHeadHtml
@@ -2370,7 +2370,7 @@ endOfStitchLoop:
         iPrintPgCount = xConcat.PageCount
         bHeaderHasPageFunctions = False
         bFooterHasPageFunctions = False
-        If IsNothing(xmlPageFooter) = False Then
+        If IsNothing(xmlPrintablePaging) = False Then
             If bDrawHeader = True Then
                 ' The span from the first "<SCRIPT" up to the last "</SCRIPT>" is cut from the
                 ' header markup. The header is expected to contain at least one script element,
@@ -2382,8 +2382,8 @@ endOfStitchLoop:
                 xConcat.Rect.String = nRectMrgnLeft & " " & nRectMrgnTop & " " & nRectMrgnRigt & " " & nRectHeadTop
 
                 Dim sPageHeaderXml As String = Nothing
-                If IsNothing(xmlPageFooter) = False Then
-                    Dim xmlPghead As XmlElement = xmlPageFooter.SelectSingleNode("PageHeader")
+                If IsNothing(xmlPrintablePaging) = False Then
+                    Dim xmlPghead As XmlElement = xmlPrintablePaging.SelectSingleNode("PageHeader")
                     If IsNothing(xmlPghead) = False Then
                         sPageHeaderXml = xmlPghead.OuterXml
                         If sPageHeaderXml.IndexOf("@Function.PageNumber~") <> -1 Or sPageHeaderXml.IndexOf("@Function.PageCount~") <> -1 Then
@@ -2409,7 +2409,7 @@ endOfStitchLoop:
                     sHeadHtml = sHeadHtml.Replace("rdPrintablePageNr", "rdPPN!")
                     sHeadHtml = sHeadHtml.Replace("rdPrintablePageCount", CStr(iPrintPgCount))
                     sHeadHtml = sHeadHtml.Replace("../../../", "../../")
-                    sHeadStIndexUp = sPdfFilename.Replace(sPdfExpLargeTables, "-HeaderPageCntUrl.htm")
+                    sHeadStIndexUp = sPdfFilename.Replace(sPdfExtension, "-HeaderPageCntUrl.htm")
                     WriteFile(sHeadStIndexUp, sHeadHtml, "utf-8")
                 End If
                 ' Shifts the header band up 7 points.
@@ -2466,7 +2466,7 @@ endOfStitchLoop:
 
                     If bIsConditionalHeader = True Then
                         sCrctTmlHead = sHeadHtml.Replace("rdPrintablePageNr", CStr(iCount))
-                        sHeadHtmlNxtPg = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlFinalHeader" & iCount & ".htm")
+                        sHeadHtmlNxtPg = sPdfFilename.Replace(sPdfExtension, "-HtmlFinalHeader" & iCount & ".htm")
                         WriteFile(sHeadHtmlNxtPg, sCrctTmlHead, "utf-8")
                         xConcat.AddImageUrl("file:///" & sHeadHtmlNxtPg)
                         File.Delete(sHeadHtmlNxtPg)
@@ -2486,7 +2486,7 @@ endOfStitchLoop:
                                     ' and tags the image, and the page number is patched into it
                                     ' afterwards.
                                     sCrctTmlHead = sHeadHtml.Replace("rdPPN!", CStr(iCount))
-                                    sHeadHtmlNxtPg = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlFinalHeader" & iCount & ".htm")
+                                    sHeadHtmlNxtPg = sPdfFilename.Replace(sPdfExtension, "-HtmlFinalHeader" & iCount & ".htm")
                                     WriteFile(sHeadHtmlNxtPg, sCrctTmlHead, "utf-8")
                                     xConcat.AddImageUrl("file:///" & sHeadHtmlNxtPg)
                                     File.Delete(sHeadHtmlNxtPg)
@@ -2505,8 +2505,8 @@ endOfStitchLoop:
                 xConcat.Rect.String = nRectMrgnLeft & " " & nRectMrgnBtmFoot & " " & nRectMrgnRigt & " " & nRectMrgnBottom
 
                 Dim sPageFooterXml As String = Nothing
-                If IsNothing(xmlPageFooter) = False Then
-                    Dim xmlPgfoot As XmlElement = xmlPageFooter.SelectSingleNode("PageFooter")
+                If IsNothing(xmlPrintablePaging) = False Then
+                    Dim xmlPgfoot As XmlElement = xmlPrintablePaging.SelectSingleNode("PageFooter")
                     If IsNothing(xmlPgfoot) = False Then
                         sPageFooterXml = xmlPgfoot.OuterXml
                         If sPageFooterXml.IndexOf("@Function.PageNumber~") <> -1 Or sPageFooterXml.IndexOf("@Function.PageCount~") <> -1 Then
@@ -2529,7 +2529,7 @@ endOfStitchLoop:
                     sFootHtml = sFootHtml.Replace("rdPrintablePageNr", "rdPPN!")
                     sFootHtml = sFootHtml.Replace("rdPrintablePageCount", CStr(iPrintPgCount))
                     sFootHtml = sFootHtml.Replace("../../../", "../../")
-                    sFootStIndexUp = sPdfFilename.Replace(sPdfExpLargeTables, "-FooterPageCntUrl.htm")
+                    sFootStIndexUp = sPdfFilename.Replace(sPdfExtension, "-FooterPageCntUrl.htm")
                     WriteFile(sFootStIndexUp, sFootHtml, "utf-8")
                 End If
                 ' Pushes the footer band down. The base is 7 points, or 11 with a header or a
@@ -2592,7 +2592,7 @@ endOfStitchLoop:
 
                     If bIsConditionalFooter = True Then
                         sCrctTmlFoot = sFootHtml.Replace("rdPrintablePageNr", CStr(iCount))
-                        sFootHtmlNxtPg = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlFinalFooter" & iCount & ".htm")
+                        sFootHtmlNxtPg = sPdfFilename.Replace(sPdfExtension, "-HtmlFinalFooter" & iCount & ".htm")
                         WriteFile(sFootHtmlNxtPg, sCrctTmlFoot, "utf-8")
                         xConcat.AddImageUrl("file:///" & sFootHtmlNxtPg)
                         File.Delete(sFootHtmlNxtPg)
@@ -2604,7 +2604,7 @@ endOfStitchLoop:
                                     xConcat.SetInfo(iImgId, "/UniqueTag:Num", iImgId.ToString)
                                 Case EngineType.Gecko
                                     sCrctTmlFoot = sFootHtml.Replace("rdPPN!", CStr(iCount))
-                                    sFootHtmlNxtPg = sPdfFilename.Replace(sPdfExpLargeTables, "-HtmlFinalFooter" & iCount & ".htm")
+                                    sFootHtmlNxtPg = sPdfFilename.Replace(sPdfExtension, "-HtmlFinalFooter" & iCount & ".htm")
                                     WriteFile(sFootHtmlNxtPg, sCrctTmlFoot, "utf-8")
                                     xConcat.AddImageUrl("file:///" & sFootHtmlNxtPg)
                                     File.Delete(sFootHtmlNxtPg)
