@@ -1166,30 +1166,27 @@ Imports WebSupergoo.ABCpdf9
                 Else
                     'Multi threaded conversion
                     Dim xconcatDocs As List(Of Doc) = New List(Of Doc)()
-                    Dim generatedFileIds As List(Of Integer) = New List(Of Integer)()
                     Dim htmlPdfCollData As List(Of String) = New List(Of String)()
                     xconcatDocs.Add(xConcat)
-                    generatedFileIds.Add(iConcatId)
                     htmlPdfCollData.Add(sTempHtml)
 
                     xconcatDocs.Add(xConcatTHTM)
-                    generatedFileIds.Add(iConcatTHTMId)
                     htmlPdfCollData.Add(sTempTableHtml)
 
-                    Dim nNumOfRolesReq As Integer = 2
+                    Dim iWorkerCount As Integer = 2
                     ' Two workers, one per document. Each gets its own Doc, so no Doc is shared
                     ' between threads.
-                    Dim threadState(nNumOfRolesReq - 1) As ProcessPdfExportWorkerState
-                    _numerOfThreadsNotYetCompleted = nNumOfRolesReq
+                    Dim threadState(iWorkerCount - 1) As ProcessPdfExportWorkerState
+                    _numerOfThreadsNotYetCompleted = iWorkerCount
 
-                    For pageCounter As Integer = 0 To nNumOfRolesReq - 1
-                        Dim xconcatDoc As Doc = xconcatDocs(pageCounter)
-                        Dim htmlPdfData As String = htmlPdfCollData(pageCounter)
+                    For iWorker As Integer = 0 To iWorkerCount - 1
+                        Dim xconcatDoc As Doc = xconcatDocs(iWorker)
+                        Dim htmlPdfData As String = htmlPdfCollData(iWorker)
 
                         xconcatDoc.MediaBox.String = "0 0 " & nExportPageWidth & " " & nExportPageHeight
                         xconcatDoc.Rect.String = nRectMrgnLeft & " " & nRectMrgnBottom & " " & nRectMrgnRigt & " " & nRectMrgnTop
-                        threadState(pageCounter) = New ProcessPdfExportWorkerState(Nothing, 0, xconcatDoc, htmlPdfData)
-                        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf ProcessPdfThreadStartWrapper), threadState(pageCounter))
+                        threadState(iWorker) = New ProcessPdfExportWorkerState(Nothing, 0, xconcatDoc, htmlPdfData)
+                        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf ProcessPdfThreadStartWrapper), threadState(iWorker))
                     Next
 
                     ' Blocks the request thread until the last worker sets the event.
@@ -1198,16 +1195,15 @@ Imports WebSupergoo.ABCpdf9
                     ' The first failed worker's exception is rethrown and wrapped by the Catch
                     ' below. Index 0 is xConcat and index 1 is xConcatTHTM, matching the order the
                     ' lists were filled.
-                    For forCounter As Integer = 0 To threadState.Length - 1
-                        If threadState(forCounter).isFailed = True Then
-                            Throw threadState(forCounter).exception
+                    For iWorker As Integer = 0 To threadState.Length - 1
+                        If threadState(iWorker).isFailed = True Then
+                            Throw threadState(iWorker).exception
                         Else
-                            If Not IsNothing(threadState(forCounter).theID) Then
-                                generatedFileIds(forCounter) = threadState(forCounter).theID
-                                If forCounter = 0 Then
-                                    iConcatId = threadState(forCounter).theID
+                            If Not IsNothing(threadState(iWorker).theID) Then
+                                If iWorker = 0 Then
+                                    iConcatId = threadState(iWorker).theID
                                 Else
-                                    iConcatTHTMId = threadState(forCounter).theID
+                                    iConcatTHTMId = threadState(iWorker).theID
                                 End If
                             End If
                         End If
@@ -1886,36 +1882,32 @@ endOfRepLoop:
                 iConcatTHTMId = xConcatTHTM.AddImageUrl("file:///" & sChunkFiles(0))
             Else
                 Dim xconcatDocs As List(Of Doc) = New List(Of Doc)()
-                Dim generatedFileIds As List(Of Integer) = New List(Of Integer)()
                 Dim htmlPdfCollData As List(Of String) = New List(Of String)()
                 xconcatDocs.Add(xConcat)
-                generatedFileIds.Add(iConcatId)
                 htmlPdfCollData.Add(sChunkFiles(0))
                 xconcatDocs.Add(xConcatTHTM)
-                generatedFileIds.Add(iConcatTHTMId)
                 htmlPdfCollData.Add(sChunkFiles(0))
-                Dim nNumOfRolesReq As Integer = 2
-                Dim threadState(nNumOfRolesReq - 1) As ProcessPdfExportWorkerState
-                _numerOfThreadsNotYetCompleted = nNumOfRolesReq
-                For pageCounter As Integer = 0 To nNumOfRolesReq - 1
-                    Dim xconcatDoc As Doc = xconcatDocs(pageCounter)
-                    Dim htmlPdfData As String = htmlPdfCollData(pageCounter)
+                Dim iWorkerCount As Integer = 2
+                Dim threadState(iWorkerCount - 1) As ProcessPdfExportWorkerState
+                _numerOfThreadsNotYetCompleted = iWorkerCount
+                For iWorker As Integer = 0 To iWorkerCount - 1
+                    Dim xconcatDoc As Doc = xconcatDocs(iWorker)
+                    Dim htmlPdfData As String = htmlPdfCollData(iWorker)
                     xconcatDoc.MediaBox.String = "0 0 " & nExportPageWidth & " " & nExportPageHeight
                     xconcatDoc.Rect.String = nRectMrgnLeft & " " & nRectMrgnBottom & " " & nRectMrgnRigt & " " & nRectMrgnTop
                     xconcatDoc.SaveOptions.Linearize = False
-                    threadState(pageCounter) = New ProcessPdfExportWorkerState(Nothing, 0, xconcatDoc, htmlPdfData)
-                    Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf ProcessPdfThreadStartWrapper), threadState(pageCounter))
+                    threadState(iWorker) = New ProcessPdfExportWorkerState(Nothing, 0, xconcatDoc, htmlPdfData)
+                    Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf ProcessPdfThreadStartWrapper), threadState(iWorker))
                 Next
                 _doneEvent.WaitOne()
-                For forCounter As Integer = 0 To threadState.Length - 1
-                    If threadState(forCounter).isFailed = True Then
-                        Throw New Exception("There was an error generating the PDF.", threadState(forCounter).exception)
-                    ElseIf Not IsNothing(threadState(forCounter).theID) Then
-                        generatedFileIds(forCounter) = threadState(forCounter).theID
-                        If forCounter = 0 Then
-                            iConcatId = threadState(forCounter).theID
+                For iWorker As Integer = 0 To threadState.Length - 1
+                    If threadState(iWorker).isFailed = True Then
+                        Throw New Exception("There was an error generating the PDF.", threadState(iWorker).exception)
+                    ElseIf Not IsNothing(threadState(iWorker).theID) Then
+                        If iWorker = 0 Then
+                            iConcatId = threadState(iWorker).theID
                         Else
-                            iConcatTHTMId = threadState(forCounter).theID
+                            iConcatTHTMId = threadState(iWorker).theID
                         End If
                     End If
                 Next
