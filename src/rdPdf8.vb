@@ -447,7 +447,6 @@ Imports WebSupergoo.ABCpdf9
         Dim sTableHeadPdf As String = sPdfFilename.Replace(sPdfExtension, "-PdfTableHeader.pdf")
         Dim sPdfExportTableHead As String = sPdfFilename.Replace(sPdfExtension, "-landscapeTableHeader.pdf")
         Dim sTempFilename As String = sPdfFilename.Replace(sPdfExtension, "-TableHeaderSource.pdf")
-        Dim sBrowserTest As String = sPdfFilename.Replace(".pdf", "-BrowserTest.pdf")
         '**End : Declaration of file names as variables **
 
         bDrawPageHeadFoot = False
@@ -472,7 +471,6 @@ Imports WebSupergoo.ABCpdf9
                 bDrawFooter = True
             End If
         End If
-        Dim nHeaderScale As Single = 1.0F
 
         If IsNothing(xmlPrintablePaging) = False Then
             If (xmlPrintablePaging.GetAttribute("MarginLeft").Length > 0) Then
@@ -652,15 +650,14 @@ Imports WebSupergoo.ABCpdf9
                     rdHS.Remove1(sMainDivStartTag.Length + 9, iNewTableStart, iNewTableEnd + 118)
                 End If
                 If rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0) <> -1 Then
-                    Dim iRepStrt As String = Nothing
-                    Dim rdRepEnd As String = Nothing
+                    Dim iReportHeadLength As Integer
                     If rdHS.IndexOf("<SPAN id=""rdReportHeader-end"" />", 0) <> -1 Then
-                        iRepStrt = rdHS.IndexOf("<SPAN id=""rdReportHeader-end"" />", 0) + 32 - rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0)
-                        rdHS.Remove(rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0), iRepStrt)
+                        iReportHeadLength = rdHS.IndexOf("<SPAN id=""rdReportHeader-end"" />", 0) + 32 - rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0)
+                        rdHS.Remove(rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0), iReportHeadLength)
                     End If
                     If rdHS.IndexOf("<SPAN id=""rdReportHeader-end"">", 0) <> -1 Then
-                        rdRepEnd = rdHS.IndexOf("<SPAN id=""rdReportHeader-end"">", 0) + 37 - rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0)
-                        rdHS.Remove(rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0), rdRepEnd)
+                        iReportHeadLength = rdHS.IndexOf("<SPAN id=""rdReportHeader-end"">", 0) + 37 - rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0)
+                        rdHS.Remove(rdHS.IndexOf("<SPAN id=""rdReportHeader""", 0), iReportHeadLength)
                     End If
                 End If
                 'This section of code is for the debugger link
@@ -673,9 +670,6 @@ Imports WebSupergoo.ABCpdf9
         'Defining a Rectangle from ABCPDF from specific coordinates - Start'
         Dim nRectMrgnLeft As Double = 0.0F + nExportMarginLeft
         Dim nRectMrgnTop As Double = nExportPageHeight - nExportMarginTop
-        If bDrawHeader = True Then
-            nRectMrgnTop = nRectMrgnTop
-        End If
         Dim nRectMrgnRigt As Double = nExportPageWidth - nExportMarginRight
         ' The header band spans from the lowered body top up to this line, and the footer band
         ' from the bottom margin up to the raised body bottom.
@@ -745,7 +739,6 @@ Imports WebSupergoo.ABCpdf9
                 dHeadHeight = CDbl(xHeadDoc.HtmlOptions.GetScriptReturn(iHeadID))
                 dHeadHeight = 0.85 * dHeadHeight
             End If
-            Dim iHeadWidth As Integer = xHeadDoc.GetInfoInt(iHeadID, "ScrollWidth")
             dHeadHeight = dHeadHeight * dHeadFootScale
             ' Converts at 72/87, the inverse of the ratio used for the browser-born render width.
             ' dROTHdrHght keeps the difference from a second conversion. Example: 120 becomes
@@ -779,7 +772,6 @@ Imports WebSupergoo.ABCpdf9
                 dFooterHeight = CDbl(xDocF.HtmlOptions.GetScriptReturn(iFootId))
                 dFooterHeight = 0.85 * dFooterHeight
             End If
-            Dim iFooterWidth As Integer = xDocF.GetInfoInt(iFootId, "ScrollWidth")
             dFooterHeight = dFooterHeight * dHeadFootScale
             dFooterHeight = (dFooterHeight / 87) * 72
             If Not IsNothing(sConditionFootSt(0)) AndAlso dFooterHeight < 65 Then
@@ -863,9 +855,8 @@ Imports WebSupergoo.ABCpdf9
                     End If
                 Next
                 Dim iTotNumTblObClss As Integer = 0
-                Dim streamHTML As rdServerHtmlStreamer = rdHS
-                If streamHTML.IndexOf("<TABLE", 0) <> -1 Then
-                    iTotNumTblObClss = streamHTML.CountOf("<TABLE")
+                If rdHS.IndexOf("<TABLE", 0) <> -1 Then
+                    iTotNumTblObClss = rdHS.CountOf("<TABLE")
                 End If
                 ' Capped at the number of "<TABLE" occurrences, since the definition can declare
                 ' tables that were not rendered.
@@ -1142,7 +1133,6 @@ Imports WebSupergoo.ABCpdf9
         End If
         If iPdfLength <= iMaxSize Then
             If bIsStream = True Then
-                Dim fDsy As IO.FileStream = rdHS.InputStream
                 ' The first copy leaves the stream at its end, so it is rewound before the copy
                 ' for xConcatTHTM.
                 WriteFileStream(sTempHtml, rdHS.InputStream, "utf-8")

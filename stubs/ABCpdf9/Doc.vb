@@ -159,13 +159,11 @@ Namespace WebSupergoo.ABCpdf9
             Return ""
         End Function
 
-        ''' <summary>ScrollHeight and ScrollWidth are the laid-out content's size in CSS pixels.</summary>
+        ''' <summary>ScrollHeight is the laid-out content's height in CSS pixels.</summary>
         Public Function GetInfoInt(ByVal id As Integer, ByVal name As String) As Integer
             Select Case name
                 Case "ScrollHeight"
                     Return Objects(id).Chain.ScrollHeight
-                Case "ScrollWidth"
-                    Return Objects(id).Chain.ScrollWidth
             End Select
             Dim value As Integer
             Integer.TryParse(GetInfo(id, name), value)

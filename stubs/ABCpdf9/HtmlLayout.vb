@@ -53,10 +53,8 @@ Namespace WebSupergoo.ABCpdf9
 
         Private ReadOnly mUnits As New List(Of LayoutUnit)
         Private mNext As Integer
-        Private ReadOnly mWidth As Double
 
         Public Sub New(ByVal sHtml As String, ByVal width As Double)
-            mWidth = width
             Dim inline As New InlineRun()
             LayoutChildren(Parse(sHtml), 0, width, mUnits, inline)
             Flush(inline, 0, width, mUnits)
@@ -70,12 +68,6 @@ Namespace WebSupergoo.ABCpdf9
                     h += u.Height
                 Next
                 Return CInt(Math.Ceiling(h * 96 / 72)) + 16
-            End Get
-        End Property
-
-        Public ReadOnly Property ScrollWidth As Integer
-            Get
-                Return CInt(Math.Ceiling(mWidth * 96 / 72)) + 16
             End Get
         End Property
 
