@@ -828,17 +828,17 @@ Imports WebSupergoo.ABCpdf9
                 Dim xnSubDt As XmlNodeList = xmlReportDefinition.SelectNodes("//SubDataTable")
                 'Analysis grids with multiple crosstabs do not repeat the table header
                 If xnAnaGrids.Count <> 0 Then
-                    Dim xDocK As New XmlDocument()
-                    xDocK.XmlResolver = Nothing
-                    Dim xnTabEleK As XmlElement = Nothing
-                    For Each xeleAGK As XmlElement In xnAnaGrids
-                        Dim sthisTablauID As String = xeleAGK.GetAttribute("ID")
-                        If Not IsNothing(HttpContext.Current.Session("rdAgDefFile-" & sthisTablauID)) Then
+                    Dim xGridDefDoc As New XmlDocument()
+                    xGridDefDoc.XmlResolver = Nothing
+                    Dim xGridDefRoot As XmlElement = Nothing
+                    For Each xeleGrid As XmlElement In xnAnaGrids
+                        Dim sGridID As String = xeleGrid.GetAttribute("ID")
+                        If Not IsNothing(HttpContext.Current.Session("rdAgDefFile-" & sGridID)) Then
                             ' The session value is a path to the grid definition, which is loaded
                             ' from file. More than one crosstab in it turns repetition off.
-                            xDocK.Load(HttpContext.Current.Session("rdAgDefFile-" & sthisTablauID))
-                            xnTabEleK = xDocK.DocumentElement
-                            If xnTabEleK.SelectNodes("//CrosstabTable").Count > 1 Then
+                            xGridDefDoc.Load(HttpContext.Current.Session("rdAgDefFile-" & sGridID))
+                            xGridDefRoot = xGridDefDoc.DocumentElement
+                            If xGridDefRoot.SelectNodes("//CrosstabTable").Count > 1 Then
                                 bLegacyPivot = True
                                 Exit For
                             End If
@@ -920,41 +920,41 @@ Imports WebSupergoo.ABCpdf9
         ElseIf sHtml.IndexOf("</THEAD>") <> -1 Or sHtml.IndexOf("</TH>") <> -1 Then
             Dim xmlnodeDataT As XmlNodeList = xmlReportDefinition.SelectNodes("//DataTable")
             Dim xmlnode As XmlNode = Nothing
-            Dim iCountOfTotNumHFooT As Integer = 0
-            Dim itotTotHFooterTbls As Integer = 0
+            Dim iHeadFootDataTables As Integer = 0
+            Dim iBodyDataTables As Integer = 0
             If xmlnodeDataT.Count <> 0 Then
                 For Each xmlnode In xmlnodeDataT
                     If xmlnode.ParentNode.Name = "PageHeader" Or xmlnode.ParentNode.Name = "PageFooter" Then
-                        iCountOfTotNumHFooT = iCountOfTotNumHFooT + 1
+                        iHeadFootDataTables = iHeadFootDataTables + 1
                     End If
                 Next
             End If
-            itotTotHFooterTbls = xmlnodeDataT.Count - iCountOfTotNumHFooT
-            Dim xmlAnalysisGridNodeTotYX As XmlNodeList = xmlReportDefinition.SelectNodes("//AnalysisGrid")
-            Dim xmlCrosTabTotYX As XmlNodeList = xmlReportDefinition.SelectNodes("//CrosstabTable")
-            iTotNumTables = itotTotHFooterTbls + xmlAnalysisGridNodeTotYX.Count + xmlCrosTabTotYX.Count
-            Dim xmlReportTotYX As XmlNodeList = xmlReportDefinition.SelectNodes("//MoreInfoRow")
+            iBodyDataTables = xmlnodeDataT.Count - iHeadFootDataTables
+            Dim xmlAnalysisGrids As XmlNodeList = xmlReportDefinition.SelectNodes("//AnalysisGrid")
+            Dim xmlCrosstabTables As XmlNodeList = xmlReportDefinition.SelectNodes("//CrosstabTable")
+            iTotNumTables = iBodyDataTables + xmlAnalysisGrids.Count + xmlCrosstabTables.Count
+            Dim xmlMoreInfoRows As XmlNodeList = xmlReportDefinition.SelectNodes("//MoreInfoRow")
             Dim xmlNodeSubDTable As XmlNodeList = xmlReportDefinition.SelectNodes("//SubDataTable")
-            Dim sTempPdfStream As String = sHtml
-            Dim iTotTempTables As Integer = 0
-            While sTempPdfStream.IndexOf("<TABLE") <> -1
-                iTotTempTables = iTotTempTables + 1
-                sTempPdfStream = sTempPdfStream.Substring(sTempPdfStream.IndexOf("<TABLE") + 6)
+            Dim sTableScanHtml As String = sHtml
+            Dim iHtmlTables As Integer = 0
+            While sTableScanHtml.IndexOf("<TABLE") <> -1
+                iHtmlTables = iHtmlTables + 1
+                sTableScanHtml = sTableScanHtml.Substring(sTableScanHtml.IndexOf("<TABLE") + 6)
             End While
-            sTempPdfStream = Nothing
-            If iTotTempTables < iTotNumTables Then
-                iTotNumTables = iTotTempTables
+            sTableScanHtml = Nothing
+            If iHtmlTables < iTotNumTables Then
+                iTotNumTables = iHtmlTables
             End If
-            If iTotNumTables = 0 Or xmlReportTotYX.Count <> 0 Or xmlNodeSubDTable.Count <> 0 Then
+            If iTotNumTables = 0 Or xmlMoreInfoRows.Count <> 0 Or xmlNodeSubDTable.Count <> 0 Then
                 bRepeatTableHeader = False
             Else
                 bRepeatTableHeader = True
             End If
-            Dim sXReportDefLargTabl As String = xmlReportDefinition.OuterXml
-            If sXReportDefLargTabl.IndexOf("IncludeFrame") <> -1 Then
+            Dim sReportDefOuterXml As String = xmlReportDefinition.OuterXml
+            If sReportDefOuterXml.IndexOf("IncludeFrame") <> -1 Then
                 bRepeatTableHeader = False
             End If
-            sXReportDefLargTabl = Nothing
+            sReportDefOuterXml = Nothing
         End If
 
         Dim xmlTableRows As XmlNodeList = xmlReportDefinition.SelectNodes("//Rows")
@@ -1003,13 +1003,13 @@ Imports WebSupergoo.ABCpdf9
                 ' repeated.
                 sHtmlTabHead = rdHS.SubString(0, rdHS.IndexOf("</HEAD>", 0))
                 sHtmlTabHead &= "<Table>"
-                Dim iTabRHeadinex As Integer = 0
+                Dim iTableHeadLength As Integer = 0
                 If rdHS.IndexOf("</THEAD>", 0) <> -1 Then
-                    iTabRHeadinex = rdHS.IndexOf("</THEAD>", 0) - rdHS.IndexOf("<THEAD", 0)
-                    sRepeatTableHead = rdHS.SubString(rdHS.IndexOf("<THEAD", 0), iTabRHeadinex)
+                    iTableHeadLength = rdHS.IndexOf("</THEAD>", 0) - rdHS.IndexOf("<THEAD", 0)
+                    sRepeatTableHead = rdHS.SubString(rdHS.IndexOf("<THEAD", 0), iTableHeadLength)
                 ElseIf rdHS.IndexOf("</TH>", 0) <> -1 Then
-                    iTabRHeadinex = rdHS.LastIndexOf("</TH>", rdHS.Length) - rdHS.IndexOf("<TH", 0)
-                    sRepeatTableHead = rdHS.SubString(rdHS.IndexOf("<TH", 0), iTabRHeadinex)
+                    iTableHeadLength = rdHS.LastIndexOf("</TH>", rdHS.Length) - rdHS.IndexOf("<TH", 0)
+                    sRepeatTableHead = rdHS.SubString(rdHS.IndexOf("<TH", 0), iTableHeadLength)
                 End If
                 sHtmlTabHead &= sRepeatTableHead
                 sHtmlTabHead &= "</Table>"
@@ -1017,13 +1017,13 @@ Imports WebSupergoo.ABCpdf9
             Else
                 sHtmlTabHead = sHtml.Substring(0, sHtml.IndexOf("</HEAD>"))
                 sHtmlTabHead &= "<Table>"
-                Dim iTabRHeadinex As Integer = 0
+                Dim iTableHeadLength As Integer = 0
                 If sHtml.IndexOf("</THEAD>") <> -1 Then
-                    iTabRHeadinex = sHtml.IndexOf("</THEAD>") - sHtml.IndexOf("<THEAD")
-                    sRepeatTableHead = sHtml.Substring(sHtml.IndexOf("<THEAD"), iTabRHeadinex)
+                    iTableHeadLength = sHtml.IndexOf("</THEAD>") - sHtml.IndexOf("<THEAD")
+                    sRepeatTableHead = sHtml.Substring(sHtml.IndexOf("<THEAD"), iTableHeadLength)
                 ElseIf sHtml.IndexOf("</TH>") <> -1 Then
-                    iTabRHeadinex = sHtml.LastIndexOf("</TH>") - sHtml.IndexOf("<TH")
-                    sRepeatTableHead = sHtml.Substring(sHtml.IndexOf("<TH"), iTabRHeadinex)
+                    iTableHeadLength = sHtml.LastIndexOf("</TH>") - sHtml.IndexOf("<TH")
+                    sRepeatTableHead = sHtml.Substring(sHtml.IndexOf("<TH"), iTableHeadLength)
                 End If
                 sHtmlTabHead &= sRepeatTableHead
                 sHtmlTabHead &= "</Table>"
