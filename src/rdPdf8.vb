@@ -161,8 +161,8 @@ Imports WebSupergoo.ABCpdf9
                     End If
 
                     If bIsConditionalHeader = True Then
-                        Dim bWconditions As Boolean = False
-                        Dim bCondCommCont As Boolean = False
+                        Dim bHasPageConditions As Boolean = False
+                        Dim bPageDependent As Boolean = False
                         sHnFCommonContent = sHeadHtml
                         Dim sHeadCondHtml As String = sStreamHeadHtml.Substring(sStreamHeadHtml.IndexOf("<SPAN id=""rdPageHeader"""))
                         ' Skips the 24-character opening tag of the rdPageHeader span. The last
@@ -195,13 +195,13 @@ Imports WebSupergoo.ABCpdf9
                         End Try
                         ' Finds elements at any depth under the root whose local name starts with
                         ' rdCondPrintable.
-                        Dim xcond1 As XmlNodeList = xDoc.SelectNodes("*//*[starts-with(local-name(), 'rdCondPrintable')]")
+                        Dim xCondNodes As XmlNodeList = xDoc.SelectNodes("*//*[starts-with(local-name(), 'rdCondPrintable')]")
 
-                        If xcond1.Count <> 0 Then
+                        If xCondNodes.Count <> 0 Then
                             Dim eval As rdScriptEvaluator = New rdScriptEvaluator()
 
-                            For Each xCond In xcond1
-                                bCondCommCont = False
+                            For Each xCond In xCondNodes
+                                bPageDependent = False
                                 sConditionSt(z) = xCond.Attributes("rdCondition").Value
                                 ' Conditions that mention the page number or count can only be
                                 ' decided per page. They are kept for later and removed from the
@@ -209,11 +209,11 @@ Imports WebSupergoo.ABCpdf9
                                 If (sConditionSt(z).Length <> 0 _
                                    AndAlso (sConditionSt(z).IndexOf("rdPrintablePageNr") <> -1 _
                                    Or sConditionSt(z).IndexOf("rdPrintablePageCount") <> -1)) Then
-                                    bWconditions = True
-                                    bCondCommCont = True
+                                    bHasPageConditions = True
+                                    bPageDependent = True
                                 End If
                                 Dim blnEvalFalse As Boolean = False
-                                If bCondCommCont = False Then
+                                If bPageDependent = False Then
                                     ' Conditions not tied to the page are decided once. Parts
                                     ' whose condition is false are removed now; parts whose
                                     ' condition is true stay in the static header.
@@ -225,7 +225,7 @@ Imports WebSupergoo.ABCpdf9
                                 sCondString(z) = xCond.OuterXml
                                 sChildName = xCond.Name
                                 If (sStreamHeadHtml.IndexOf(sChildName) <> -1 AndAlso _
-                                    (bCondCommCont Or blnEvalFalse)) Then
+                                    (bPageDependent Or blnEvalFalse)) Then
                                     sTagNameEnd = "</" & sChildName
                                     ' The removed span starts at the "<" before the element name
                                     ' and ends 19 characters after the start of its closing tag.
@@ -241,7 +241,7 @@ Imports WebSupergoo.ABCpdf9
                         End If
                         ' If no condition depends on the page, everything was decided here, so the
                         ' header needs no per-page rebuild.
-                        If Not bWconditions Then
+                        If Not bHasPageConditions Then
                             bIsConditionalHeader = False
                         End If
                     End If
@@ -303,10 +303,10 @@ Imports WebSupergoo.ABCpdf9
                             bIsConditionalFooter = False
                         End Try
 
-                        Dim xcond1 As XmlNodeList = xDoc.SelectNodes("*//*[starts-with(local-name(), 'rdCondPrintable')]")
+                        Dim xCondNodes As XmlNodeList = xDoc.SelectNodes("*//*[starts-with(local-name(), 'rdCondPrintable')]")
 
-                        If xcond1.Count <> 0 Then
-                            For Each xCond In xcond1
+                        If xCondNodes.Count <> 0 Then
+                            For Each xCond In xCondNodes
                                 sConditionFootSt(z) = xCond.Attributes("rdCondition").Value
                                 sCondFootString(z) = xCond.OuterXml
                                 sChildName = xCond.Name
@@ -2606,12 +2606,12 @@ endOfStitchLoop:
         ' from docPdfNorm, which was read from the saved xConcatTHTM, so its page
         ' iTableStartPages(i) has the same layout as the body page where the header first appears.
         If bRepeatTableHeader = True Then
-            Dim iPrevPGCount As Integer = 0
-            Dim templateVal As Boolean = False
+            Dim iLastPastePage As Integer = 0
+            Dim bIsChunkStartPage As Boolean = False
             Dim dTabHeadHt As Double = 0
-            Dim BodyWdth As Double
+            Dim nBodyRight As Double
             For i As Integer = 1 To iTotNumTables
-                BodyWdth = nRectMrgnRigt
+                nBodyRight = nRectMrgnRigt
                 ' Slot i-1 of xTagRects holds only table i's header tags after the splitting
                 ' above. The pasted height therefore runs from the top of the first tag to the
                 ' bottom of the last one.
@@ -2621,41 +2621,41 @@ endOfStitchLoop:
                 ' top, letting it overlap the top edge slightly. Example: body top 738 and header
                 ' 20 give a band from 719 to 739.
                 xConcat.Rect.Position(nRectMrgnLeft, nRectMrgnTop - 0.95 * dTabHeadHt)
-                xConcat.Rect.Right = BodyWdth + 10
+                xConcat.Rect.Right = nBodyRight + 10
                 ' The source region keeps the top of the first header tag. Its left edge is the
                 ' margin, its right edge is 10 points past the right margin, and its bottom is the
                 ' bottom of the last header tag. AddImageDoc copies exactly that region of the
                 ' start page.
                 xHeaderRect.String = xTagRects(i - 1)(0).String
-                xHeaderRect.Right = BodyWdth + 10
+                xHeaderRect.Right = nBodyRight + 10
                 xHeaderRect.Left = nRectMrgnLeft
                 xHeaderRect.Bottom = xTagRects(i - 1)(xTagRects(i - 1).Length - 1).Bottom
                 ' Table-only exports, and stitched output with a single table, paste the header up
                 ' to the last page. Otherwise pasting stops at the page recorded as the table's
                 ' end.
                 If bIsTable = True Then
-                    iPrevPGCount = xConcat.PageCount
+                    iLastPastePage = xConcat.PageCount
                 ElseIf bIsPDFStitched And iTotNumTables = 1 Then
-                    iPrevPGCount = xConcat.PageCount
+                    iLastPastePage = xConcat.PageCount
                 Else
-                    iPrevPGCount = iTableEndPages(i)
+                    iLastPastePage = iTableEndPages(i)
                 End If
                 ' Starts one page after the table's start page, because that page already shows
                 ' the header rendered with the body.
-                For iCount As Integer = iTableStartPages(i) + 1 To iPrevPGCount
+                For iCount As Integer = iTableStartPages(i) + 1 To iLastPastePage
                     xConcat.PageNumber = iCount
                     ' Skips pages that begin an appended chunk. Those chunks carry
                     ' sRepeatTableHead in their own HTML, so a pasted header would be drawn twice.
                     ' The comparison is between the stored text and the page number.
                     For iTempCount As Integer = 0 To sMultiplePages.Length - 1
                         If sMultiplePages(iTempCount) = xConcat.PageNumber Then
-                            templateVal = True
+                            bIsChunkStartPage = True
                         End If
                     Next
-                    If templateVal = False Then
+                    If bIsChunkStartPage = False Then
                         xConcat.AddImageDoc(docPdfNorm, iTableStartPages(i), xHeaderRect)
                     End If
-                    templateVal = False
+                    bIsChunkStartPage = False
                 Next
             Next
         End If
@@ -2718,8 +2718,8 @@ endOfStitchLoop:
         ' Flattening merges each page's layers, including the stamped headers, footers and pasted
         ' table headers, into the page content before saving.
         If Not bHeaderHasPageFunctions And Not bFooterHasPageFunctions Then
-            For ll As Integer = 1 To xConcat.PageCount
-                xConcat.PageNumber = ll
+            For iPage As Integer = 1 To xConcat.PageCount
+                xConcat.PageNumber = iPage
                 xConcat.Flatten()
             Next
         End If
