@@ -2881,26 +2881,26 @@ endOfStitchLoop:
         Dim iCount As Integer
         Dim i As Integer = 0
         iCount = 0
-        Dim iPrevElement As String
-        Dim iElement As String = Nothing
-        iPrevElement = Nothing
-        Dim ineHtCol As XRect = Nothing
+        Dim sPrevTagId As String
+        Dim sTagId As String = Nothing
+        sPrevTagId = Nothing
+        Dim xTagRect As XRect = Nothing
         ht = New Hashtable(arr.Length * 2)
         For i = 0 To arr.Length - 1
-            iPrevElement = iElement
-            iElement = CStr(arr.GetValue(i))
-            ineHtCol = CType(arr1.GetValue(i), XRect)
+            sPrevTagId = sTagId
+            sTagId = arr(i)
+            xTagRect = arr1(i)
 
-            If (ht.ContainsValue(iElement) And iElement = "rdDataTablePdfEnd" And iElement = iPrevElement) Then
+            If (ht.ContainsValue(sTagId) And sTagId = "rdDataTablePdfEnd" And sTagId = sPrevTagId) Then
                 arr.SetValue(Nothing, i)
                 arr1.SetValue(Nothing, i)
                 iCount = iCount + 1
             Else
                 ' Keys are indices, so adding never hits a duplicate key.
-                ht.Add(i, iElement)
+                ht.Add(i, sTagId)
                 If iCount > 0 Then
-                    arr.SetValue(iElement, i - iCount)
-                    arr1.SetValue(ineHtCol, i - iCount)
+                    arr.SetValue(sTagId, i - iCount)
+                    arr1.SetValue(xTagRect, i - iCount)
                     arr.SetValue(Nothing, i)
                     arr1.SetValue(Nothing, i)
                 End If
