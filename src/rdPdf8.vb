@@ -2383,7 +2383,7 @@ endOfStitchLoop:
                 If sHeadHtml.IndexOf("rdPrintablePageCount") <> -1 Then
                     bIsCount = True
                 End If
-                Dim sHeadStIndexUp As String = Nothing
+                Dim sHeadPageCountFile As String = Nothing
                 ' The page count is known now and is written in directly. The page number becomes
                 ' a token that is filled in per page. The resulting file is shared by every page
                 ' that does not need its own copy.
@@ -2391,8 +2391,8 @@ endOfStitchLoop:
                     sHeadHtml = sHeadHtml.Replace("rdPrintablePageNr", "rdPPN!")
                     sHeadHtml = sHeadHtml.Replace("rdPrintablePageCount", CStr(iPrintPgCount))
                     sHeadHtml = sHeadHtml.Replace("../../../", "../../")
-                    sHeadStIndexUp = sPdfFilename.Replace(sPdfExtension, "-HeaderPageCntUrl.htm")
-                    WriteFile(sHeadStIndexUp, sHeadHtml, "utf-8")
+                    sHeadPageCountFile = sPdfFilename.Replace(sPdfExtension, "-HeaderPageCntUrl.htm")
+                    WriteFile(sHeadPageCountFile, sHeadHtml, "utf-8")
                 End If
                 ' Shifts the header band up 7 points.
                 xConcat.Rect.Bottom = xConcat.Rect.Bottom + 7
@@ -2458,7 +2458,7 @@ endOfStitchLoop:
                                 Case EngineType.MSHtml
                                     ' The tag lets the pass below find this image and patch the
                                     ' page number into it.
-                                    Dim iImgId As Integer = xConcat.AddImageUrl("file:///" & sHeadStIndexUp)
+                                    Dim iImgId As Integer = xConcat.AddImageUrl("file:///" & sHeadPageCountFile)
                                     xConcat.SetInfo(iImgId, "/UniqueTag:Num", iImgId.ToString)
                                 Case EngineType.Gecko
                                     ' The Gecko engine gets a per-page copy of the header with the
@@ -2479,7 +2479,7 @@ endOfStitchLoop:
                     End If
                 Next
                 If bIsCount Or bIsIndex Then
-                    File.Delete(sHeadStIndexUp)
+                    File.Delete(sHeadPageCountFile)
                 End If
             End If
             If bDrawFooter = True Then
@@ -2506,13 +2506,13 @@ endOfStitchLoop:
                 If sFootHtml.IndexOf("rdPrintablePageCount") <> -1 Then
                     bIsCount = True
                 End If
-                Dim sFootStIndexUp As String = Nothing
+                Dim sFootPageCountFile As String = Nothing
                 If (bIsCount Or bIsIndex) Then
                     sFootHtml = sFootHtml.Replace("rdPrintablePageNr", "rdPPN!")
                     sFootHtml = sFootHtml.Replace("rdPrintablePageCount", CStr(iPrintPgCount))
                     sFootHtml = sFootHtml.Replace("../../../", "../../")
-                    sFootStIndexUp = sPdfFilename.Replace(sPdfExtension, "-FooterPageCntUrl.htm")
-                    WriteFile(sFootStIndexUp, sFootHtml, "utf-8")
+                    sFootPageCountFile = sPdfFilename.Replace(sPdfExtension, "-FooterPageCntUrl.htm")
+                    WriteFile(sFootPageCountFile, sFootHtml, "utf-8")
                 End If
                 ' Pushes the footer band down. The base is 7 points, or 11 with a header or a
                 ' landscape page. Table header height above 10 is added, then PdfPaddingOffset.
@@ -2582,7 +2582,7 @@ endOfStitchLoop:
                         If bIsCount Or bIsIndex Then
                             Select Case xConcat.HtmlOptions.Engine
                                 Case EngineType.MSHtml
-                                    Dim iImgId As Integer = xConcat.AddImageUrl("file:///" & sFootStIndexUp)
+                                    Dim iImgId As Integer = xConcat.AddImageUrl("file:///" & sFootPageCountFile)
                                     xConcat.SetInfo(iImgId, "/UniqueTag:Num", iImgId.ToString)
                                 Case EngineType.Gecko
                                     sCrctTmlFoot = sFootHtml.Replace("rdPPN!", CStr(iCount))
@@ -2597,7 +2597,7 @@ endOfStitchLoop:
                     End If
                 Next
                 If bIsCount Or bIsIndex Then
-                    File.Delete(sFootStIndexUp)
+                    File.Delete(sFootPageCountFile)
                 End If
             End If
         End If
