@@ -16,7 +16,6 @@ Module cyrefenEncryption
         Try
             If File.Exists(FilePath) Then
                 Dim byts() As Byte
-                Dim xDirA As Integer = CInt(File.GetAttributes(FilePath))
                 Dim bytesRead As Integer
                 Dim UE As UnicodeEncoding
                 UE = New UnicodeEncoding()
@@ -84,15 +83,11 @@ Module cyrefenEncryption
         csEncrypted.Close()
         fsEncrypted.Close()
 
-        Dim newPath As String
-        If EncryptedFilePath.Length = 0 Then
-            newPath = TargetPathAndFileName
-        Else
+        If EncryptedFilePath.Length <> 0 Then
             If File.Exists(EncryptedFilePath) Then
                 File.Delete(EncryptedFilePath)
             End If
             File.Move(TargetPathAndFileName, EncryptedFilePath)
-            newPath = EncryptedFilePath
         End If
 
         Return True
@@ -125,9 +120,6 @@ Module cyrefenEncryption
         If strEncoding.Length > 0 Then
             enc = System.Text.Encoding.GetEncoding(strEncoding)
             result = enc.GetString(byts)
-
-        Else
-            result = result
         End If
         Return result
     End Function
@@ -162,9 +154,6 @@ Module cyrefenEncryption
             enc = System.Text.Encoding.GetEncoding(strEncoding)
             ' The bytes were made as UTF-8 above, whatever encoding the declaration names.
             result = Text.Encoding.UTF8.GetString(encc)
-
-        Else
-            result = result
         End If
         Return result
     End Function
@@ -282,11 +271,10 @@ Module cyrefenEncryption
     '       Encrypt string
     '==============================
     Friend Function EncryptString(ByVal plainText As String) As Byte()
-        Dim strIn As String = plainText
         Dim UTE As UTF8Encoding = New UTF8Encoding
         Dim byteImput() As Byte
         Dim byteOutput() As Byte
-        byteImput = UTE.GetBytes(strIn)
+        byteImput = UTE.GetBytes(plainText)
         Dim provider As TripleDESCryptoServiceProvider
         Dim transform As ICryptoTransform
         Dim stream As MemoryStream
