@@ -15,12 +15,9 @@ Public Class rdPhantomjsWrapper
 
     Public Function ExecutePhantomJs(ByVal arguments As String) As Boolean
         Dim slash As String = rdState.GetSlash()
-        Dim success As Boolean = Nothing
 
         ' get location of PhantomJS
-        Dim sTempFolder As String = st.sReplaceTokens("@Function.AppPhysicalPath~", False, Nothing, "", False, Nothing, False, False, Nothing) & slash & "rdDownload" & slash
         Dim sPhantomjsFilename As String = st.sReplaceTokens(String.Format("@Constant.{0}~", "rdPhantomjsFilename"), False, Nothing, "", False, Nothing, False, False, Nothing)
-        Dim sPhantomjsFullPath As String = ""
         Dim sPhantomjsTimeout As String = st.sReplaceTokens(String.Format("@Constant.{0}~", "rdExportPhantomjsTimeout"), False, Nothing, "", False, Nothing, False, False, Nothing)
         Dim timeout As Integer = 60
         If Not String.IsNullOrEmpty(sPhantomjsTimeout) AndAlso Not Integer.TryParse(sPhantomjsTimeout, timeout) Then
@@ -30,9 +27,7 @@ Public Class rdPhantomjsWrapper
         If String.IsNullOrEmpty(sPhantomjsFilename) Then sPhantomjsFilename = "phantomjs.exe"
 
 
-        If String.IsNullOrEmpty(sPhantomjsFullPath) Then
-            sPhantomjsFullPath = rdState.sGetPhysicalPath() & slash & "bin" & slash & sPhantomjsFilename
-        End If
+        Dim sPhantomjsFullPath As String = rdState.sGetPhysicalPath() & slash & "bin" & slash & sPhantomjsFilename
 
         ' run PhantomJS
         Dim oProcessInfo As New ProcessStartInfo(sPhantomjsFullPath, arguments)
@@ -76,8 +71,7 @@ Public Class rdPhantomjsWrapper
             Throw New Exception(sError)
         End If
 
-        success = True
-        Return success
+        Return True
     End Function
 
     ' get console output from process
