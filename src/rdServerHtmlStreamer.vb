@@ -175,10 +175,8 @@ Public Class rdServerHtmlStreamer
     End Sub
 
     Friend Sub Remove(ByVal startPos As Int32, ByVal slength As Int32)
-        Dim ii As Int32
-        ii = startPos + slength
         AppendSubStream(0, startPos)
-        AppendSubStream(ii, Length)
+        AppendSubStream(startPos + slength, Length)
         SwapOutputToInputStream()
     End Sub
 
@@ -494,7 +492,7 @@ Public Class rdServerHtmlStreamer
         If String.IsNullOrEmpty(sKeyword) Then Return Nothing
         Dim iStartIndex As Int32
         Dim sElementName_Open, sElementName_Close, sStartToTest As String
-        Dim sTagHopper As Int32
+        Dim iNextOpening As Int32
         Dim depth As Int32
         Dim i As Int32
         iStartIndex = IndexOf(sKeyword, StartIndex)
@@ -505,8 +503,7 @@ Public Class rdServerHtmlStreamer
         ' returned.
         elementStartIndex = LastIndexOf(sElementName_Open, iStartIndex)
         If elementStartIndex = -1 Then Return Nothing
-        Dim sizeOfEStartIndex As Int32 = sElementName.Length
-        sStartToTest = SubString(elementStartIndex + 1, sizeOfEStartIndex)
+        sStartToTest = SubString(elementStartIndex + 1, sElementName.Length)
         If sStartToTest.Equals(sElementName) = False Then
             sElementName = sStartToTest
         End If
@@ -519,12 +516,12 @@ Public Class rdServerHtmlStreamer
         ' pushes the end past one more closing tag, and openings passed on the way count too. For
         ' example, "<div>k<div>x</div></div>" returns the whole string: depth 1 moves the end
         ' from 18 to 24.
-        sTagHopper = IndexOf(sElementName_Open, elementStartIndex + 1)
+        iNextOpening = IndexOf(sElementName_Open, elementStartIndex + 1)
         i = 0
         Do
-            While sTagHopper <> -1 AndAlso sTagHopper < elementEndIndex
+            While iNextOpening <> -1 AndAlso iNextOpening < elementEndIndex
                 depth += 1
-                sTagHopper = IndexOf(sElementName_Open, sTagHopper + 1)
+                iNextOpening = IndexOf(sElementName_Open, iNextOpening + 1)
             End While
             If i = depth Then Exit Do
             elementEndIndex = IndexOf(sElementName_Close, elementEndIndex)
