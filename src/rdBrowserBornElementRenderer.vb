@@ -75,7 +75,7 @@ Public Class rdBrowserBornElementRenderer
     ''' <param name="pageWidth">Height of the output image.
     ''' If 0 (or not provided) javascript would try to autodetect the height, 
     ''' if -1 the height would be detected dynamically for each element based on given width</param>
-    ''' <param name="sWorkingDir">Working dir for phinthonjs process</param>
+    ''' <param name="sWorkingDir">Working dir for the PhantomJS process</param>
     ''' <remarks></remarks>
     Public Sub ExecutePhantomJs(ByVal sourceFileName As String, ByVal outputFileNameTemplate As String, ByVal pageWidth As Integer, ByVal sWorkingDir As String)
 
@@ -196,24 +196,24 @@ Public Class rdBrowserBornElementRenderer
     Public Shared Function FixSvgForExport(ByVal svgObject As String) As String
         'in: <g clip-path="url(somepdffile.pdf#highcharts-0)" ... etc
         'out:<g clip-path="url(#highcharts-0)" ... etc
-        Dim iCntChartsRegEx As New Regex("(?<=clip-path=\""url\()([^\""]*)#highcharts-")
-        svgObject = iCntChartsRegEx.Replace(svgObject, "#highcharts-")
+        Dim clipPathUrlRegEx As New Regex("(?<=clip-path=\""url\()([^\""]*)#highcharts-")
+        svgObject = clipPathUrlRegEx.Replace(svgObject, "#highcharts-")
 
         Dim idRegEx As New Regex("(?<=\""highcharts-)([0-9]+)(?=[\""])")
         'get clipPath e.g. highcharts-2 and then replace all instances
         'in the entire svg object
-        Dim skipChartsRegEx As New Regex("(?<=<image[^<]*)(?<!xlink:)href\=")
+        Dim imageHrefRegEx As New Regex("(?<=<image[^<]*)(?<!xlink:)href\=")
 
         Dim id As String
         For Each svgMatch As Match In idRegEx.Matches(svgObject)
             id = svgMatch.Value
-            Dim weWantThisId As String = System.Guid.NewGuid().ToString()
+            Dim sNewId As String = System.Guid.NewGuid().ToString()
 
             Dim replaceChartsRegEx As New Regex(
             String.Format("(?<=highcharts-){0}(?=[\""\)])", id))
 
-            svgObject = replaceChartsRegEx.Replace(svgObject, weWantThisId)
-            svgObject = skipChartsRegEx.Replace(svgObject, " xlink:href=")
+            svgObject = replaceChartsRegEx.Replace(svgObject, sNewId)
+            svgObject = imageHrefRegEx.Replace(svgObject, " xlink:href=")
         Next
 
         Return svgObject

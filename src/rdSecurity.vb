@@ -107,8 +107,8 @@ Public Class rdSecurity
         Dim key() As Byte
         key = oEncoding.GetBytes(sPassword & "DraviRel is the Greatest!", 0, 12)
 
-        Dim function1 As ICryptoTransform = tdp.CreateEncryptor(key, key)
-        Dim desstream As New CryptoStream(ms, function1, CryptoStreamMode.Write)
+        Dim encryptor As ICryptoTransform = tdp.CreateEncryptor(key, key)
+        Dim desstream As New CryptoStream(ms, encryptor, CryptoStreamMode.Write)
         desstream.Write(inBuf, 0, inBuf.Length)
         desstream.FlushFinalBlock()
 
@@ -132,8 +132,8 @@ Public Class rdSecurity
         Dim key() As Byte
         key = oEncoding.GetBytes(sPassword & "DraviRel is the Greatest!", 0, 12)
 
-        Dim function1 As ICryptoTransform = tdp.CreateEncryptor(key, key)
-        Dim desstream As New CryptoStream(ms, function1, CryptoStreamMode.Write)
+        Dim encryptor As ICryptoTransform = tdp.CreateEncryptor(key, key)
+        Dim desstream As New CryptoStream(ms, encryptor, CryptoStreamMode.Write)
         desstream.Write(inBuf, 0, inBuf.Length)
         desstream.FlushFinalBlock()
 

@@ -1,7 +1,7 @@
 Public Class ProcessPdfExportWorkerState
     Inherits WorkerStateBase
     Public theID As Integer
-    Public theDoc As New WebSupergoo.ABCpdf9.Doc
+    Public theDoc As WebSupergoo.ABCpdf9.Doc
     Public sPdfHtmlFilename As String
     Public Sub New(ByVal dbug As rdDebug, ByVal PdfId As Integer, ByRef pdfDoc As WebSupergoo.ABCpdf9.Doc, ByVal pdfFilename As String)
         MyBase.New(dbug)
